@@ -40,6 +40,7 @@ Class toDMS ' Uploader
     Public emailtitle As String
     Public emailmessage As Outlook.MailItem
     Public toolkit As OpenIMSToolkit
+    Public addin As ThisAddIn = Globals.ThisAddIn
     Public folder As Outlook.MAPIFolder
     Private df As DestinationFolder
     Public saveTo As String = ""
@@ -1686,10 +1687,10 @@ Class toDMS ' Uploader
         objStreamWriter.Write(Format(Convert.ToDateTime(objSafeMailItem.ReceivedTime), "yyyy-MM-dd HH:mm:ss") & vbNewLine)
 
         objStreamWriter.Write("DATESENT" & vbNewLine)
-        objStreamWriter.Write(objItem.SentOn & vbNewLine)
+        objStreamWriter.Write(objSafeMailItem.SentOn & vbNewLine)
 
         objStreamWriter.Write("DATESENTINV" & vbNewLine)
-        objStreamWriter.Write(Format(Convert.ToDateTime(objItem.SentOn), "yyyy-MM-dd HH:mm:ss") & vbNewLine)
+        objStreamWriter.Write(Format(Convert.ToDateTime(objSafeMailItem.SentOn), "yyyy-MM-dd HH:mm:ss") & vbNewLine)
 
         objStreamWriter.Write("SENDER" & vbNewLine)
 
