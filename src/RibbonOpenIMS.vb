@@ -7,6 +7,7 @@ Partial Public Class RibbonOpenIMS
     Private connected As Boolean = False
     Private Log As New AddinLog
     Public toolkit As OpenIMSToolkit
+    Public addin As ThisAddIn
 
     'generic 
     Public LinkToDms As String = ""

@@ -11,7 +11,6 @@ Partial Public NotInheritable Class ThisAddIn
         Globals.Factory = factory
     End Sub
 
-    <System.Diagnostics.DebuggerNonUserCode()> _
     Friend WithEvents Application As Global.Microsoft.Office.Interop.Outlook.Application
 
     Friend WithEvents CustomTaskPanes As Global.Microsoft.Office.Tools.CustomTaskPaneCollection

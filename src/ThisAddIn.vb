@@ -40,27 +40,27 @@ Partial Public Class ThisAddIn
     Dim buttonAttachmentToDMSAllowed As Boolean = False
     Dim showButtonsInDetailView As Boolean = False
     Dim showAddAttachmentsButton As Boolean = False
-    Dim ignoreImageAttachments As Boolean = True
+    Friend ignoreImageAttachments As Boolean = True
     Dim excludeImageTypesChecked As Boolean = False
-    Dim ignoreStripAttachments As Boolean = False
-    Dim usePartialCasetree As Boolean = False
+    Friend ignoreStripAttachments As Boolean = False
+    Friend usePartialCasetree As Boolean = False
     Dim processAttachments As Boolean = False
-    Dim retainSetCategory As Boolean = False
+    Friend retainSetCategory As Boolean = False
     Dim disableLinkedFolders As Boolean = False
     Dim disableEventsBecauseNoPanel As Boolean = False
-    Dim forceHTMLBody As Boolean = False
-    Dim delayTimeTreeExpandeNode As Int32 = 1000
+    Friend forceHTMLBody As Boolean = False
+    Friend delayTimeTreeExpandeNode As Int32 = 1000
     Dim panelToShow As String = "none"
     Friend outlookallowsubtrees As Boolean = False
-    Dim disableOutlookLogging As Boolean = False
+    Friend disableOutlookLogging As Boolean = False
     Dim ignoreServerCertificate As Boolean = False
-    Dim useSlowContactPanel As Boolean = False
-    Dim noSiteOnDoubleclick As Boolean = False
+    Friend useSlowContactPanel As Boolean = False
+    Friend noSiteOnDoubleclick As Boolean = False
     Dim skipEmailsWithoutAttachments As Boolean = False
     Dim StorePanelWidth As Boolean = False
     Dim ShowToggleOpenIMSPanel As Boolean = False
     Dim ShowSelectAll As Boolean = False
-    Dim AddCodeToSubject As Boolean = False
+    Friend AddCodeToSubject As Boolean = False
     WithEvents inspButtonMailToDMS As Microsoft.Office.Core.CommandBarButton
     WithEvents inspButtonAttachmentToDMS As Microsoft.Office.Core.CommandBarButton
     WithEvents inspButtonAddAttachments As Microsoft.Office.Core.CommandBarButton
@@ -68,11 +68,11 @@ Partial Public Class ThisAddIn
     WithEvents inspButtonMailToDMSIn As Microsoft.Office.Core.CommandBarButton
     Dim addtowidth As Int32 = 0
     Dim addtoheight As Int32 = 0
-    Dim sleepaftercopy As Int32 = 0
+    Friend sleepaftercopy As Int32 = 0
     ''' <summary>
     ''' LLConnectionCheck may switch this to https; nothing shown here sets it back.
     ''' </summary>
-    Dim protocoltouse As String = "http://"
+    Friend protocoltouse As String = "http://"
 
     Dim lastcontact As String = ""
     Dim lastentry As String = ""
@@ -82,6 +82,7 @@ Partial Public Class ThisAddIn
     Friend toolkit As OpenIMSToolkit
 
     Dim WithEvents ActiveExplorerCBars As Microsoft.Office.Core.CommandBars
+    Dim commandbar As Microsoft.Office.Core.CommandBar
     Dim WithEvents ContextButton As Microsoft.Office.Core.CommandBarButton
     Dim ContextButtonAllowed As Boolean = False
     Dim WithEvents ContextButtonDirect As Microsoft.Office.Core.CommandBarButton
@@ -90,17 +91,18 @@ Partial Public Class ThisAddIn
     Dim ContextButtonAttachmentAllowed As Boolean = False
 
     Dim WithEvents currentSelection As Microsoft.Office.Interop.Outlook.Selection
+    Friend ServerSettings As String = ""
     Dim SentEmailToSpecifiedFolder As Boolean = False
-    Dim ProcessSentItemsWhenSubjectContains As String = ""
-    Dim ProcessSentItemsRequiredFields As String = ""
-    Dim ProcessPlaceByMetadataRequiredFields As String = ""
+    Friend ProcessSentItemsWhenSubjectContains As String = ""
+    Friend ProcessSentItemsRequiredFields As String = ""
+    Friend ProcessPlaceByMetadataRequiredFields As String = ""
     Dim allowUploads As Boolean = True
     Friend Log As New AddinLog
     Friend processedLinks As New ArrayList
     Dim LoadExtraMetaFields As Boolean = False
-    Dim LoadMetaFieldsSentItems As Boolean = False
+    Friend LoadMetaFieldsSentItems As Boolean = False
     Dim LoadMetaFieldsPlaceBy As Boolean = False
-    Dim AttachmentsCheckedByDefault As Boolean = False
+    Friend AttachmentsCheckedByDefault As Boolean = False
     Dim CaseSearchUtf As Boolean = False
     Dim LoadCategories As Boolean = True
 
@@ -259,7 +261,7 @@ Partial Public Class ThisAddIn
     ''' <summary>
     ''' Selection(1) is 1-based and throws on an empty selection, which skips the contact load.
     ''' </summary>
-    Sub explorer_SelectionChangeEvent()
+    Sub explorer_SelectionChangeEvent() Handles explorer.SelectionChange
         Log.WriteToLogExtra("Start explorer_SelectionChangeEvent")
         Try
             Dim s As String = Application.ActiveExplorer.Selection(1).Subject
@@ -305,6 +307,101 @@ Partial Public Class ThisAddIn
         Log.WriteToLogExtra("Stop getActiveItemAndLoadContact")
     End Sub
 
+    Private Sub Application_Startup() Handles Me.Startup
+        Log.WriteToLogExtra("Start Application_Startup")
+        Log.WriteToLog("Plugin has started")
+
+        Try
+
+            toolkit = New OpenIMSToolkit(Me)
+
+            folders = Application.GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox).Folders
+
+            If Application.ActiveExplorer Is Nothing Then
+                Log.WriteToLog("Application_Startup: Application.ActiveExplorer Is Nothing")
+                Dim ci = New Object
+                Dim cim = ""
+                Try
+                    ci = Application.ActiveInspector.CurrentItem
+                    cim = ci.MessageClass
+                Catch ex As Exception
+                    Log.WriteToLog("Error while starting plugin without quit: " + ex.Message)
+                End Try
+                If cim = "IPM.Note" Then
+                    If ci.To = "OpenIMSInstructionFile" Then
+                        Dim str As String = ci.Body
+                        Log.WriteToLog("Application_Startup processedLinks.Contains(str): " + processedLinks.Contains(str).ToString())
+                        If processedLinks.Contains(str) Then
+                            ci.Subject = "to be deleted"
+                            ci.close(Outlook.OlInspectorClose.olSave)
+                            ci.delete()
+                            ci = Nothing
+                            cleanUpRecycleBin()
+                            Log.WriteToLog("Application_Startup ignored and closed object")
+                        Else
+                            processedLinks.Add(str)
+                            Dim inst As Instructions
+                            inst = New Instructions
+                            Log.WriteToLog("Application_Startup OpenIMSInstructionFile found: " + str.Trim())
+                            Try
+                                ci.Subject = toolkit.ML("Bericht niet sluiten", "Do not close this message")
+                                ci.Body = toolkit.ML("OpenIMS is bezig met het toevoegen van de geselecteerde bijlagen.", "OpenIMS is adding the selected attachments")
+                                Dim thread = inst.init(str, toolkit, ci)
+                                toolkit.startThread(thread)
+                                mail.Close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olDiscard)
+                                Log.WriteToLog("Application_Startup OpenIMSInstructionFile thread added")
+                            Catch ex As Exception
+                                Log.WriteToLog("Application_Startup OpenIMSInstructionFile Exception: " + ex.Message + ex.StackTrace)
+                            End Try
+                            mail = CType(ci, Outlook.MailItem)
+
+                        End If
+                    Else
+                        mail = Nothing
+                    End If
+                    doc = Nothing
+                Else
+                    mail = Nothing
+                    doc = Nothing
+                End If
+                ci = Nothing
+            Else
+                If Not ConnectionCheck() Then
+                    Exit Sub
+                End If
+                MakeButtons()
+                If panelToShow <> "none" Then
+                    controlOpenIMSAdvanced = New UserControlOpenIMSAdvanced(toolkit, Me, panelToShow)
+                    If panelToShow = "contact" Or panelToShow = "advancedinv" Then
+                        getActiveItemAndLoadContact()
+                        taskpane = CustomTaskPanes.Add(controlOpenIMSAdvanced, "OpenIMS")
+                        taskpane.Visible = True
+                    Else
+                        controlOpenIMSAdvanced.LoadData()
+                        If controlOpenIMSAdvanced.hasData = False And panelToShow = "advanced" Then
+                            taskpane = CustomTaskPanes.Add(controlOpenIMSAdvanced, "OpenIMS")
+                            taskpane.Visible = True
+                        End If
+                        If controlOpenIMSAdvanced.hasData Then
+                            taskpane = CustomTaskPanes.Add(controlOpenIMSAdvanced, "OpenIMS")
+                            taskpane.Visible = True
+                        Else
+
+                        End If
+                    End If
+                End If
+
+            End If
+
+
+        Catch ex As Exception
+            Log.WriteToLog("Error while starting plugin: " + ex.Message)
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "OpenIMS Outlook integratie")
+            Application.ActiveInspector.close(Outlook.OlInspectorClose.olDiscard)
+        End Try
+        Log.WriteToLogExtra("Stop Application_Startup")
+    End Sub
+
 #Region "Ribbon"
 
     Protected Overrides Function CreateRibbonExtensibilityObject() As Microsoft.Office.Core.IRibbonExtensibility
@@ -317,6 +414,104 @@ Partial Public Class ThisAddIn
 #End Region
 
 #Region "Toolbarhandling"
+
+    ''' <summary>
+    ''' Reads the server settings (tokens: a phrase, or "name:value:") into the flags, makes the main
+    ''' window's command bar and hooks the explorer, inspector and command bar events.
+    ''' </summary>
+    Sub MakeButtons()
+        Log.WriteToLogExtra("Start MakeButtons")
+        Try
+            ServerSettings = toolkit.postData("command=outlook_get_clientbuttons", "")
+        Catch ex As Exception
+            Log.WriteToLog("Exception during toolkit.postData in ThisAddin.MakeButtons")
+        End Try
+        Log.WriteToLog("Serversettings in ThisAddIn.MakeButtons: " & ServerSettings)
+        buttonMailToDMSAllowed = InStr(ServerSettings, "E-mails to DMS clipboard") <> 0
+        buttonMailToDMSInAllowed = InStr(ServerSettings, "E-mails to speficied folder") <> 0 Or InStr(ServerSettings, "E-mails to specified folder") <> 0
+        buttonAttachmentToDMSAllowed = InStr(ServerSettings, "Attachments to DMS clipboard") <> 0
+        buttonOverwriteExistingdocumentAllowed = InStr(ServerSettings, "Overwrite existing document") <> 0
+        ContextButtonAllowed = buttonMailToDMSAllowed
+        ContextButtonDirectAllowed = buttonMailToDMSInAllowed
+        ContextButtonAttachmentAllowed = buttonAttachmentToDMSAllowed
+        showButtonsInDetailView = InStr(ServerSettings, "showbuttonsindetailview") <> 0
+        showAddAttachmentsButton = InStr(ServerSettings, "showaddattachmentsbutton") <> 0
+        disableOutlookLogging = InStr(ServerSettings, "disableOutlookLogging") <> 0
+        StorePanelWidth = InStr(ServerSettings, "storepanelwidth") <> 0
+        SentEmailToSpecifiedFolder = InStr(ServerSettings, "sentemailtospecifiedfolder") <> 0
+        ignoreImageAttachments = SettingValue("ignoreimageattachments") <> "no"
+        ignoreStripAttachments = InStr(ServerSettings, "ignorestripattachments") <> 0
+        usePartialCasetree = InStr(ServerSettings, "usepartialcasetree") <> 0
+        outlookallowsubtrees = InStr(ServerSettings, "outlookallowsubtrees") <> 0
+        useSlowContactPanel = InStr(ServerSettings, "useslowcontactpanel") <> 0
+        noSiteOnDoubleclick = InStr(ServerSettings, "nositeondoubleclick") <> 0
+        retainSetCategory = InStr(ServerSettings, "retainsetcategory") <> 0
+        forceHTMLBody = InStr(ServerSettings, "forcehtmlbody") <> 0
+        AddCodeToSubject = InStr(ServerSettings, "addcodetosubject") <> 0
+        disableLinkedFolders = InStr(ServerSettings, "disablelinkedfolders") <> 0
+        LoadExtraMetaFields = InStr(ServerSettings, "loadextrametafields") <> 0
+        LoadMetaFieldsPlaceBy = InStr(ServerSettings, "loadmetafieldsplaceby") <> 0
+        LoadCategories = SettingValue("loadcategories") <> "no"
+        AttachmentsCheckedByDefault = InStr(ServerSettings, "attachmentscheckedbydefault") <> 0
+        ProcessSentItemsRequiredFields = SettingValue("sentitemsrequiredfields")
+        ProcessPlaceByMetadataRequiredFields = SettingValue("placebymetadatarequiredfields")
+        If SettingValue("panel") <> "" Then panelToShow = SettingValue("panel")
+        If SettingValue("delaytimetreeexpandenode") <> "" Then delayTimeTreeExpandeNode = CInt(SettingValue("delaytimetreeexpandenode"))
+        If SettingValue("sleepaftercopy") <> "" Then sleepaftercopy = CInt(SettingValue("sleepaftercopy"))
+        If InStr(ServerSettings, "Process sent items when subject contains:") <> 0 Then
+            ProcessSentItemsWhenSubjectContains = SettingValue("Process sent items when subject contains")
+            LoadMetaFieldsSentItems = True
+        End If
+
+        explorer = Application.ActiveExplorer
+        colInspectors = Application.Inspectors
+        ActiveExplorerCBars = explorer.CommandBars
+        commandbar = ActiveExplorerCBars.Add("OpenIMS", MsoBarPosition.msoBarTop, False, True)
+        commandbar.Visible = True
+        buttonMailToDMS = AddBarButton(commandbar, "MailToDMS", toolkit.ML("Plaats e-mail in DMS", "Copy e-mail to DMS"), buttonMailToDMSAllowed, False)
+        buttonMailToDMSIn = AddBarButton(commandbar, "MailToDMSIn", toolkit.ML("Plaats e-mail in DMS folder", "Copy e-mail to DMS folder"), buttonMailToDMSInAllowed, False)
+        buttonAttachmentToDMS = AddBarButton(commandbar, "AttachmentToDMS", toolkit.ML("Plaats bijlagen in DMS", "Copy attachments to DMS"), buttonAttachmentToDMSAllowed, False)
+        buttonOverwriteExistingdocument = AddBarButton(commandbar, "OverwriteExistingDocument", toolkit.ML("Plaats nieuwe versie", "Save new version"), buttonOverwriteExistingdocumentAllowed, False)
+        CheckLogging()
+        Log.WriteToLogExtra("Stop MakeButtons")
+    End Sub
+
+    ''' <summary>
+    ''' The value of a "name:value:" token in ServerSettings; "" when the token is missing.
+    ''' </summary>
+    Function SettingValue(ByVal name As String) As String
+        Dim i As Integer = InStr(ServerSettings, name & ":")
+        If i = 0 Then Return ""
+        Dim value As String = Mid(ServerSettings, i + Len(name) + 1)
+        Return Mid(value, 1, InStr(value & ":", ":") - 1)
+    End Function
+
+    ''' <summary>
+    ''' The buttons of an opened mail: shown with showbuttonsindetailview, each as the server allows.
+    ''' All five are made, since ButtonClick reads their tags in this order.
+    ''' </summary>
+    Private Sub DoMakeButtonsInspector(ByVal Inspector As Microsoft.Office.Interop.Outlook.Inspector)
+        Log.WriteToLogExtra("Start DoMakeButtonsInspector")
+        Dim bar As Microsoft.Office.Core.CommandBar = Inspector.CommandBars.Add("OpenIMS", MsoBarPosition.msoBarTop, False, True)
+        bar.Visible = showButtonsInDetailView
+        inspButtonMailToDMS = AddBarButton(bar, "inspMailToDMS", toolkit.ML("Plaats e-mail in DMS", "Copy e-mail to DMS"), buttonMailToDMSAllowed, True)
+        inspButtonAttachmentToDMS = AddBarButton(bar, "inspAttachmentToDMS", toolkit.ML("Plaats bijlagen in DMS", "Copy attachments to DMS"), buttonAttachmentToDMSAllowed, True)
+        inspButtonOverwriteExistingDocument = AddBarButton(bar, "inspOverwriteExistingDocument", toolkit.ML("Plaats nieuwe versie", "Save new version"), buttonOverwriteExistingdocumentAllowed, True)
+        inspButtonMailToDMSIn = AddBarButton(bar, "inspMailToDMSIn", toolkit.ML("Plaats e-mail in DMS folder", "Copy e-mail to DMS folder"), buttonMailToDMSInAllowed, True)
+        inspButtonAddAttachments = AddBarButton(bar, "inspAddAttachments", toolkit.ML("Haal attachment uit DMS folder", "Get attachment from DMS folder"), showAddAttachmentsButton, True)
+        Log.WriteToLogExtra("Stop DoMakeButtonsInspector")
+    End Sub
+
+    Private Function AddBarButton(ByVal bar As Microsoft.Office.Core.CommandBar, ByVal tag As String, ByVal caption As String, ByVal visible As Boolean, ByVal inspector As Boolean) As Microsoft.Office.Core.CommandBarButton
+        Dim button As Microsoft.Office.Core.CommandBarButton = bar.Controls.Add(Microsoft.Office.Core.MsoControlType.msoControlButton)
+        button.Tag = tag
+        button.Caption = caption
+        button.Style = Microsoft.Office.Core.MsoButtonStyle.msoButtonIconAndCaption
+        button.Picture = getImage()
+        button.Visible = visible
+        If inspector Then AddHandler button.Click, AddressOf InspectorButtonClick Else AddHandler button.Click, AddressOf ButtonClick
+        Return button
+    End Function
 
     ''' <summary>
     ''' ButtonClick only works on ActiveExplorer.Selection, so the open item is made the selection

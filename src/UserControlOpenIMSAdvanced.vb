@@ -21,6 +21,7 @@ Public Class UserControlOpenIMSAdvanced
   Private buttonTopText As String = ""
   Private buttonBottomText As String = ""
   Private toolkit As OpenIMSToolkit
+  Private addin As ThisAddIn
   Private dest As DestinationFolder
   Private td As toDMS
   Private pane As Microsoft.Office.Tools.CustomTaskPane
