@@ -4,7 +4,9 @@ set -uo pipefail
 cd "$(dirname "$0")"
 bash build.sh || exit 1
 packages=$(dotnet nuget locals global-packages --list | sed 's/^[^:]*: *//')
-export MONO_IOMAP=all
+# The tests keep their registry (Mono keeps it under HOME) and logs apart from the user's.
+export MONO_IOMAP=all HOME="$PWD/out/home"
+rm -rf "$HOME" && mkdir -p "$HOME"
 xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" out/Tests.dll -parallel none -noshadow | tee out/test.log
 rc=${PIPESTATUS[0]}
 summary=$(grep -o 'Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*' out/test.log | tail -1)
