@@ -17,6 +17,7 @@ Module Host
     Friend ReadOnly RibbonUI As New Office.RibbonUI
     Friend ReadOnly Session As New ApplicationContext
     Friend ReadOnly Copied As New List(Of Object)
+    ReadOnly uiThread As New WindowsFormsSynchronizationContext, uiThreadId As Integer = Threading.Thread.CurrentThread.ManagedThreadId
     ReadOnly ribbonXml As New Dictionary(Of String, XmlDocument)
 
     Sub Main(args As String())
@@ -36,7 +37,7 @@ Module Host
         Ribbon = addin.RuntimeRibbon
         AddHandler App.Inspectors.NewInspector, AddressOf ShowInspector
         If explorer IsNot Nothing Then Session.MainForm = New ExplorerWindow(explorer, addin.RuntimeTaskPanes) Else ShowInspector(inspector)
-        If Session.MainForm IsNot Nothing OrElse IsOpen(inspector) Then Application.Run(Session)
+        If Session.MainForm IsNot Nothing OrElse App.Inspectors.Count > 0 Then Application.Run(Session)
         Try
             App.RaiseQuit()
             Microsoft.VisualStudio.Tools.Applications.Runtime.AddInRuntime.Unload(addin)
@@ -46,10 +47,13 @@ Module Host
     End Sub
 
     ' An inspector that is still open once the add-in has seen it (NewInspector) gets its window.
+    ' Windows belong to the UI thread; an add-in job may open a mail (Display) from its own thread.
     Sub ShowInspector(inspector As Outlook.Inspector)
-        If IsOpen(inspector) Then
+        If Threading.Thread.CurrentThread.ManagedThreadId <> uiThreadId Then
+            uiThread.Post(Sub() ShowInspector(inspector), Nothing)
+        ElseIf IsOpen(inspector) Then
             Dim window As New ItemWindow(inspector)
-            window.Show()
+            If Not window.IsDisposed Then window.Show()
         End If
     End Sub
 

@@ -98,7 +98,7 @@ Class ItemWindow
     Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
         timer.Stop()
         If IsOpen(inspector) Then inspector.Close(Outlook.OlInspectorClose.olDiscard)
-        If Session.MainForm Is Nothing AndAlso Not Application.OpenForms.OfType(Of ItemWindow).Any(Function(w) w IsNot Me) Then Session.ExitThread()
+        If Session.MainForm Is Nothing AndAlso App.Inspectors.Count = 0 Then Session.ExitThread()
         MyBase.OnFormClosed(e)
     End Sub
 End Class
