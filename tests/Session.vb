@@ -15,7 +15,7 @@ Imports Outlook_Integration2010
 
 Public Class Session
     Implements IDisposable
-    Public Shared ReadOnly Out As String = AppDomain.CurrentDomain.BaseDirectory
+    Public Shared ReadOnly Out As String = Path.GetDirectoryName(GetType(Session).Assembly.Location)
     Public Shared ReadOnly Opened As New List(Of String)
     Public DataDir, Mailbox As String
     Public Port As Integer
@@ -82,6 +82,7 @@ Public Class Session
     ''' <summary>Starts the mail client on the mailbox with the main window on the Inbox, then loads the add-in, asks
     ''' its ribbon for the main window's XML and shows its task pane, as the host program does.</summary>
     Public Sub Launch()
+        Dim fresh As New AddinLog With {.doLog = True} ' the mail client starts as a new process, where the add-in logs
         App = Outlook.Application.Start(Mailbox)
         Explorer = App.OpenExplorer(Inbox)
         Addin = CType(AddInRuntime.Load(GetType(ThisAddIn).Assembly, App), ThisAddIn)
