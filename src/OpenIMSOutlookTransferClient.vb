@@ -18,6 +18,11 @@ Public Class OpenIMSOutlookTransferClient
 
     Public Sub changeStatus(ByVal inpt As String, Optional ByVal isError As Boolean = False)
         'Adds a line to the log and shows it as the tray text. The tray text is shortened to fit.
+        ' A job thread hands the line to the window's own thread: a window touched from two threads hangs.
+        If InvokeRequired Then
+            BeginInvoke(New Action(Of String, Boolean)(AddressOf changeStatus), inpt, isError)
+            Exit Sub
+        End If
         If isError Then errors.Add(inpt)
         TextBox1.AppendText("[" & DateTime.Now & "] " & inpt & vbNewLine)
         ' NotifyIcon.Text rejects text longer than 63 characters, so long lines are cut to 60
