@@ -18,9 +18,9 @@ Public Class OpenIMSOutlookTransferClient
 
     Public Sub changeStatus(ByVal inpt As String, Optional ByVal isError As Boolean = False)
         'Adds a line to the log and shows it as the tray text. The tray text is shortened to fit.
-        ' A job thread hands the line to the window's own thread: a window touched from two threads hangs.
+        ' A job thread has the window's own thread add the line and waits for it: window calls from two threads at once hang.
         If InvokeRequired Then
-            BeginInvoke(New Action(Of String, Boolean)(AddressOf changeStatus), inpt, isError)
+            Invoke(New Action(Of String, Boolean)(AddressOf changeStatus), inpt, isError)
             Exit Sub
         End If
         If isError Then errors.Add(inpt)

@@ -9,7 +9,12 @@ Imports System.Net
 Imports System.Text
 
 Module TransferAgent
-    Function Main(args As String()) As Integer
+    ' Mono may hang as it exits after web requests (seen in about one run in seventy); Environment.Exit ends at once.
+    Sub Main(args As String())
+        Environment.Exit(Upload(args))
+    End Sub
+
+    Function Upload(args As String()) As Integer
         Dim instruction As New Dictionary(Of String, String)
         Dim parts = File.ReadAllText(Local(args(args.Length - 1))).Trim().Split("*"c)
         For i = 1 To parts.Length - 2 Step 2
