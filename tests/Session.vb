@@ -233,6 +233,7 @@ Public Class Session
     Public Shared Sub SetSetting(name As String, value As String)
         Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\OpenIMS\Settings")
             key.SetValue(name, value)
+            key.Flush() ' Mono writes the registry file some seconds later; the transfer agent, another process, reads it now
         End Using
     End Sub
 
@@ -254,6 +255,9 @@ Public Class Session
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each server In servers
             If Not server.HasExited Then server.Kill()
+        Next
+        For Each folder In {DataDir, Mailbox}
+            If folder IsNot Nothing Then Directory.Delete(folder, True)
         Next
     End Sub
 End Class
