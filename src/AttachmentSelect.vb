@@ -88,7 +88,7 @@ Public Class AttachmentSelect
             ElseIf sel.ImageIndex = 1 Then
                 resultattachment = CType(allobjects(sel.Tag), Attachment)
             End If
-            Me.Dispose()
+            Me.Close()
         End If
         Log.WriteToLogExtra("AttachmentSelect: Stop btnOk_Click")
     End Sub
@@ -98,7 +98,7 @@ Public Class AttachmentSelect
         ' Both are cleared so a cancelled dialog yields Nothing.
         resultattachment = Nothing
         resultemail = Nothing
-        Me.Dispose()
+        Me.Close()
         Log.WriteToLogExtra("AttachmentSelect: Stop btnCancel_Click")
     End Sub
 
