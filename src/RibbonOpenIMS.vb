@@ -65,9 +65,6 @@ Partial Public Class RibbonOpenIMS
                     useCustomGroupForButtons = Mid(useCustomGroupForButtons, 1, InStr(useCustomGroupForButtons, ":") - 1)
                 End If
 
-                ' A mail window's ribbon shows the buttons of its view: "detail" when reading, "edit" when writing.
-                If ribbonID = "Microsoft.Outlook.Mail.Read" Then ToggleButtons("detail")
-                If ribbonID = "Microsoft.Outlook.Mail.Compose" Then ToggleButtons("edit")
                 Dim SpecificRibbon As String = GetResourceText("Outlook_Integration2010.RibbonOpenIMS.xml")
 
                 If useCustomTabForButtons = "" Then

@@ -164,6 +164,8 @@ Partial Public Class ThisAddIn
                     End If
                 Else
                     DoMakeButtonsInspector(Inspector)
+                    ' The mail window's ribbon shows the buttons of its view: "detail" when reading, "edit" when writing.
+                    openimsribbon.ToggleButtons(If(objTemp.Sent, "detail", "edit"))
                     ' Each ReleaseComObject returns the remaining wrapper count, and AndAlso runs
                     ' the next release only while that count is above zero. The wrapper is
                     ' released at most three times.

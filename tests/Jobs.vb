@@ -103,8 +103,14 @@ Public Class Jobs
     <Fact>
     Public Sub Job06_AddAttachments()
         s.Ui(Sub()
+                 ' A read window opened first must not hide the compose window's button (the ribbon's view follows the
+                 ' mail window the add-in saw open last).
+                 Dim read = s.App.OpenInspector(s.Mail("Vergadering volgende week"))
                  Dim mail As Outlook.MailItem = s.App.CreateItem(Outlook.OlItemType.olMailItem)
                  Dim window = s.App.OpenInspector(mail)
+                 read.Close(Outlook.OlInspectorClose.olDiscard)
+                 Assert.True(s.Ribbon.btnAddAttachmentsVisible(s.Control("btnAddAttachments", window)))
+                 Assert.False(s.Ribbon.btnMailToDMSVisible(s.Control("btnMailToDMS", window)))
                  s.Answer(Of AddAttachments)(Sub(f)
                                                  f.tvFolders.SelectedNode = f.tvFolders.Nodes.Cast(Of TreeNode)().First(Function(n) n.Text = "Projects")
                                                  f.clbDocuments.SetItemChecked(f.clbDocuments.Items.IndexOf("Offerte.txt"), True)

@@ -42,7 +42,6 @@ Class ItemWindow
         bars = New CommandBarStrip(inspector.CommandBars)
         Controls.AddRange({bars, ribbonBar, hostBar})
         AddHandler attachmentList.ItemDrag, AddressOf Attachment_ItemDrag
-        AddHandler Activated, Sub() ribbonBar.UpdateButtons()
         ShowItem()
     End Sub
 
