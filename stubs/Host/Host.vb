@@ -99,7 +99,8 @@ Module Host
 End Module
 
 ' The add-in's ribbon buttons of one window: the buttons of its ribbon XML, shown and enabled as their callbacks say,
-' called by name on the ribbon object with a RibbonControl whose Context is the window's explorer or inspector.
+' called by name on the ribbon object with a RibbonControl whose Context is the window's explorer or inspector. As in
+' the mail client, the callbacks are asked when the window's ribbon is made and when the add-in invalidates it.
 Class RibbonBar
     Inherits ToolStrip
     ReadOnly context As Object
@@ -215,7 +216,6 @@ Class ExplorerWindow
         AddHandler mailList.MouseUp, AddressOf MailList_MouseUp
         AddHandler mailList.ItemDrag, AddressOf MailList_ItemDrag
         AddHandler mailList.KeyDown, AddressOf MailList_KeyDown
-        AddHandler Activated, Sub() ribbonBar.UpdateButtons()
         folderTree.SelectedNode = FindNode(folderTree.Nodes, explorer.CurrentFolder)
     End Sub
 
