@@ -237,11 +237,14 @@ Class ExplorerWindow
     End Function
 
     ' A custom task pane docked at the right; its width follows the splitter, its visibility the pane's Visible.
+    ' Its control sits at (0,0) of a panel of its own, as in the mail client; the title is outside that panel.
     Sub AddPane(pane As Microsoft.Office.Tools.CustomTaskPane)
         Dim box As New Panel With {.Dock = DockStyle.Right, .Width = If(pane.Width > 0, pane.Width, pane.Control.Width)}
+        Dim holder As New Panel With {.Dock = DockStyle.Fill}
         Dim splitter As New Splitter With {.Dock = DockStyle.Right}
         pane.Control.Dock = DockStyle.Fill
-        box.Controls.Add(pane.Control)
+        holder.Controls.Add(pane.Control)
+        box.Controls.Add(holder)
         box.Controls.Add(New Label With {.Text = pane.Title, .Dock = DockStyle.Top, .Height = 18})
         body.Controls.Add(splitter)
         body.Controls.Add(box)
