@@ -119,7 +119,8 @@ Partial Public Class RibbonOpenIMS
 
         addin.protocoltouse = "https://"
         returnresults = toolkit.postDataSingleTry("command=outlook_get_clientbuttons", "")
-        If InStr(returnresults, "ok") = 0 Then
+        ' With Usessl set to "yes" the server is only asked over https: no fallback to http.
+        If InStr(returnresults, "ok") = 0 And toolkit.strUsessl <> "yes" Then
             addin.protocoltouse = "http://"
             returnresults = toolkit.postDataSingleTry("command=outlook_get_clientbuttons", "")
         End If
