@@ -34,6 +34,11 @@ Public Class OpenIMSOutlookTransferClient
 
     Public Sub allowClosingForm(Optional ByVal b As Boolean = True, Optional ByVal msg As String = "", Optional ByVal title As String = "OpenIMS Outlook Integration", Optional type As ToolTipIcon = ToolTipIcon.Info)
         'OpenIMS cannot be closed by the usr, while it is working in the background. it will only be allowed to shutdown, if it is really necessary from an application point of view
+        ' A job thread hands the call to the window's thread, as the tray icon and the queue count are the window's.
+        If InvokeRequired Then
+            BeginInvoke(New Action(Of Boolean, String, String, ToolTipIcon)(AddressOf allowClosingForm), b, msg, title, type)
+            Exit Sub
+        End If
         allowClosing = b
         Dim threads As Integer
         ' A balloon appears only for a non-empty message while the form sits in the tray, because
@@ -47,7 +52,7 @@ Public Class OpenIMSOutlookTransferClient
                 Else
                     tx = toolkit.ML(threads & " opdrachten", threads & " jobs")
                 End If
-                msg = msg & vbNewLine & toolkit.ML("Nog " & tx & " in de wachtrij.", threads & " in the queue.")
+                msg = msg & vbNewLine & toolkit.ML("Nog " & tx & " in de wachtrij.", tx & " in the queue.")
 
             End If
             NotifyIcon.ShowBalloonTip(200, title, msg, type)
@@ -68,7 +73,8 @@ Public Class OpenIMSOutlookTransferClient
         If allowClosing Or (e.CloseReason <> CloseReason.UserClosing) Then
             NotifyIcon.Visible = False
             Me.Hide()
-            e.Cancel = True
+            ' Only the user's close is turned into hiding; a shutdown or the program's exit closes the form.
+            e.Cancel = (e.CloseReason = CloseReason.UserClosing)
         Else
             ' After Yes, the close is still cancelled. The form only hides once all jobs are told
             ' to stop.
@@ -103,6 +109,7 @@ Public Class OpenIMSOutlookTransferClient
         'When the user clicks on the tray icon the formulier wil be resorted and displayed.
         If e.Button = Windows.Forms.MouseButtons.Left Then
             Me.Show()
+            Me.WindowState = FormWindowState.Normal
             NotifyIcon.Visible = False
         End If
     End Sub

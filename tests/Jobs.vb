@@ -318,6 +318,9 @@ Public Class Jobs
                  s.WaitFor(Function() True, 10)
                  Assert.Contains("OpenIMS Outlook Transfer Client", s.Messages)
                  Assert.True(Added(before, ".msg").Count < 2)
+                 Dim closing As New FormClosingEventArgs(CloseReason.ApplicationExitCall, False)
+                 Session.Raise(status, "OnFormClosing", closing)
+                 Assert.False(closing.Cancel)
              End Sub)
     End Sub
 
