@@ -136,7 +136,12 @@ ContextButtonAttachmentAllowed As Boolean = False
                 mail = Nothing
                 doc = Nothing
             End If
-            Log.WriteToLog("Closed object (" + ci.MessageClass + ")")
+            ' ci may be Nothing or a released wrapper here, and then reading MessageClass throws.
+            Try
+                Log.WriteToLog("Closed object (" + ci.MessageClass + ")")
+            Catch ex As Exception
+                Log.WriteToLog("Closed object")
+            End Try
 
         End If
         Log.WriteToLogExtra("Stop colInspectors_NewInspector")
@@ -324,7 +329,7 @@ ContextButtonAttachmentAllowed As Boolean = False
         Catch ex As Exception
             Log.WriteToLog("Error while starting plugin: " + ex.Message)
             MsgBox(ex.Message, MsgBoxStyle.Critical, "OpenIMS Outlook integratie")
-            Application.ActiveInspector.close(Outlook.OlInspectorClose.olDiscard)
+            If Application.ActiveInspector IsNot Nothing Then Application.ActiveInspector.close(Outlook.OlInspectorClose.olDiscard)
         End Try
         Log.WriteToLogExtra("Stop Application_Startup")
     End Sub

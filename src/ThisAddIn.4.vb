@@ -155,7 +155,12 @@ Public Class ThisAddIn
             doc = Nothing
         End If
 
-        Log.WriteToLog("Closed object (" + item.MessageClass + ")")
+        ' item may be Nothing or a released wrapper here, and then reading MessageClass throws.
+        Try
+            Log.WriteToLog("Closed object (" + item.MessageClass + ")")
+        Catch exc As Exception
+            Log.WriteToLog("Closed object")
+        End Try
     End Sub
 
     Private Sub Application_Quit() Handles Application.Quit
@@ -360,7 +365,7 @@ Public Class ThisAddIn
             Log.WriteToLog("Error while starting plugin: " + exc.Message)
             MsgBox(exc.Message, vbCritical, "OpenIMS Outlook integratie")
             ' After a startup error, any open inspector is closed and its changes are discarded.
-            Me.Application.ActiveInspector.Close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olDiscard)
+            If Me.Application.ActiveInspector IsNot Nothing Then Me.Application.ActiveInspector.Close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olDiscard)
         End Try
 
     End Sub

@@ -399,7 +399,7 @@ Partial Public Class ThisAddIn
         Catch ex As Exception
             Log.WriteToLog("Error while starting plugin: " + ex.Message)
             MsgBox(ex.Message, MsgBoxStyle.Critical, "OpenIMS Outlook integratie")
-            Application.ActiveInspector.close(Outlook.OlInspectorClose.olDiscard)
+            If Application.ActiveInspector IsNot Nothing Then Application.ActiveInspector.close(Outlook.OlInspectorClose.olDiscard)
         End Try
         Log.WriteToLogExtra("Stop Application_Startup")
     End Sub
