@@ -125,7 +125,8 @@ Public Class UserControlOpenIMSAdvanced
     Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Start loadContact")
     Dim adresBook As MAPIFolder = GetDefaultAddressBook()
     Dim items As Items = adresBook.Items
-    Dim filter As String = "[Email1Address]='" & senderaddress & "'"
+    ' An apostrophe in the address is doubled, as the filter syntax asks inside a quoted value.
+    Dim filter As String = "[Email1Address]='" & Replace(senderaddress, "'", "''") & "'"
 
     ' Each Outlook COM object fetched here is released explicitly so Outlook is not left holding
     ' references from the add-in.
@@ -354,30 +355,30 @@ Public Class UserControlOpenIMSAdvanced
 
       ' Up to three attempts, pausing 1 and then 2 seconds between them. The pauses block the
       ' calling thread, which for these event handlers is the UI thread. After the third failure a
-      ' generic Exception with a localized message is thrown. thecase and favName are sent without
-      ' escaping.
+      ' generic Exception with a localized message is thrown. thecase, rootFolder and favName are
+      ' escaped as form values.
       Try
         client.Headers.Add("content-type", "application/x-www-form-urlencoded")
         destinationUrl = addin.protocoltouse & server & "/nkit/gate.php"
         strResult = client.UploadString(destinationUrl, "client=" & "OpenIMSOutlookTransferClient" _
-          & "&command=" & command_to_use & "&case=" & thecase & "&sessionkey=" & key _
-            & "&rootfolder=" & rootFolder & "&casename=" & favName)
+          & "&command=" & command_to_use & "&case=" & Uri.EscapeDataString(thecase) & "&sessionkey=" & key _
+            & "&rootfolder=" & Uri.EscapeDataString(rootFolder) & "&casename=" & Uri.EscapeDataString(favName))
       Catch ex As WebException
         System.Threading.Thread.Sleep(1000)
         Try
           client.Headers.Add("content-type", "application/x-www-form-urlencoded")
           destinationUrl = addin.protocoltouse & server & "/nkit/gate.php"
           strResult = client.UploadString(destinationUrl, "client=" & "OpenIMSOutlookTransferClient" _
-            & "&command=" & command_to_use & "&case=" & thecase & "&sessionkey=" & key _
-              & "&rootfolder=" & rootFolder & "&casename=" & favName)
+            & "&command=" & command_to_use & "&case=" & Uri.EscapeDataString(thecase) & "&sessionkey=" & key _
+              & "&rootfolder=" & Uri.EscapeDataString(rootFolder) & "&casename=" & Uri.EscapeDataString(favName))
         Catch ex2 As WebException
           System.Threading.Thread.Sleep(2000)
           Try
             client.Headers.Add("content-type", "application/x-www-form-urlencoded")
             destinationUrl = addin.protocoltouse & server & "/nkit/gate.php"
             strResult = client.UploadString(destinationUrl, "client=" & "OpenIMSOutlookTransferClient" _
-                                                                    & "&command=" & command_to_use & "&case=" & thecase & "&sessionkey=" & key _
-                                                                      & "&rootfolder=" & rootFolder & "&casename=" & favName)
+                                                                    & "&command=" & command_to_use & "&case=" & Uri.EscapeDataString(thecase) & "&sessionkey=" & key _
+                                                                      & "&rootfolder=" & Uri.EscapeDataString(rootFolder) & "&casename=" & Uri.EscapeDataString(favName))
           Catch ex3 As WebException
             Throw New System.Exception(toolkit.ML("Fout tijdens het versturen van de data", "Error while sending data"))
           End Try
@@ -529,6 +530,8 @@ Public Class UserControlOpenIMSAdvanced
         'Actually the attachment is a "file group descriptor" (FileGroupDescriptor)
         Dim msgContent As IO.Stream
         msgContent = CType(.GetData("FileGroupDescriptor"), IO.Stream)
+        ' Anything else (a file from the desktop) carries neither, and is not taken.
+        If msgContent Is Nothing Then Exit Sub
         ' The descriptor begins with a 4-byte item count, and this reads its low byte, which is 1
         ' when exactly one file is dragged. A mail leaves msgType at 1.
         msgType = msgContent.ReadByte()
@@ -558,10 +561,10 @@ Public Class UserControlOpenIMSAdvanced
       If msgType = 1 Then
 
         Dim tree As TreeView = TryCast(sender, TreeView)
-        ' Same offset as in TreeDragOver (button bar height plus 8 pixels). Both must agree so the
-        ' node dropped on is the one that was highlighted.
+        ' Same offset as in TreeDragOver (button bar height, while the bar shows, plus 8 pixels).
+        ' Both must agree so the node dropped on is the one that was highlighted.
         Dim pos As Point = Me.PointToScreen(Me.Location)
-        pos.Y = pos.Y + PanelButtons.Height
+        If PanelButtons.Visible Then pos.Y = pos.Y + PanelButtons.Height
         If Not tree.Equals(Nothing) Then
           Dim x As Integer = e.X - pos.X
           Dim y As Integer = e.Y - pos.Y - 8
@@ -623,7 +626,7 @@ Public Class UserControlOpenIMSAdvanced
     Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Step 3")
     Dim pos As Point = Me.PointToScreen(Me.Location)
     Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Step 4")
-    pos.Y = pos.Y + PanelButtons.Height
+    If PanelButtons.Visible Then pos.Y = pos.Y + PanelButtons.Height
     Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Step 5")
 
     If Not senderTree.Equals(Nothing) Then
@@ -687,7 +690,11 @@ Public Class UserControlOpenIMSAdvanced
     ' rest, only in partial-tree mode.
     If e.Node.Text = "Dubbelklik voor meer folders" Or e.Node.Text = "Doubleclick for more folders" Then
       If addin.usePartialCasetree = True Then
-        DoLoadCases(e.Node.Name, e.Node.TreeView, False, e.Node, True)
+        Try
+          DoLoadCases(e.Node.Name, e.Node.TreeView, False, e.Node, True)
+        Catch ex As System.Exception
+          MsgBox(ex.Message)
+        End Try
       End If
     Else
       If Not addin.noSiteOnDoubleclick Then
@@ -837,7 +844,12 @@ Public Class UserControlOpenIMSAdvanced
         ' Loads from the server only for ids whose text from character 35 on is exactly "root", or
         ' for every node in partial-tree mode. Other nodes just expand what is already there.
         If Mid(thecase, 35) = "root" Or addin.usePartialCasetree = True Then
-          DoLoadCases(thecase, view, False, activeNode)
+          ' An unreachable server is told to the user; the handler itself does not fail.
+          Try
+            DoLoadCases(thecase, view, False, activeNode)
+          Catch ex As System.Exception
+            MsgBox(ex.Message)
+          End Try
         End If
 
         activeNode.Expand()
@@ -854,7 +866,11 @@ Public Class UserControlOpenIMSAdvanced
     If (Not thenode.IsExpanded) Then
       Dim thecase As String = thenode.Name
       If Mid(thecase, 35) = "root" Or addin.usePartialCasetree = True Then
-        DoLoadCases(thecase, thetreeview, False, thenode, True)
+        Try
+          DoLoadCases(thecase, thetreeview, False, thenode, True)
+        Catch ex As System.Exception
+          MsgBox(ex.Message)
+        End Try
       End If
     End If
     Log.WriteToLogExtra("Timer expand node")

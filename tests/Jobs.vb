@@ -277,6 +277,24 @@ Public Class Jobs
                  s.Explorer.SelectItems({s.Mail("Aanvraag offerte nieuwbouw")})
                  Assert.Equal({"Klant BV", "Project Beta"}, pane.TreeViewSpec.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
                  Assert.Equal({"Contracten", "Correspondentie"}, pane.TreeViewSpec.Nodes(0).Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
+                 ' A case hovered while the server can't be reached: the failure is told, not thrown.
+                 Dim server = Session.Setting("Server")
+                 Session.SetSetting("Server", "127.0.0.1:1")
+                 s.Addin.usePartialCasetree = True
+                 s.Messages.Clear()
+                 Try
+                     Session.Raise(pane.TreeViewSpec, "OnNodeMouseHover", New TreeNodeMouseHoverEventArgs(pane.TreeViewSpec.Nodes(1)))
+                 Finally
+                     s.Addin.usePartialCasetree = False
+                     Session.SetSetting("Server", server)
+                 End Try
+                 Assert.Single(s.Messages)
+                 ' A sender whose address holds an apostrophe gets the cases of that address (none).
+                 Dim quoted As Outlook.MailItem = s.Inbox.Items.Add()
+                 quoted.SenderEmailAddress = "o'neil@example.com"
+                 quoted.Save()
+                 s.Explorer.SelectItems({quoted})
+                 Assert.Empty(pane.TreeViewSpec.Nodes)
                  Session.Raise(pane.ButtonTop, "OnClick", EventArgs.Empty)
              End Sub)
     End Sub
@@ -298,6 +316,24 @@ Public Class Jobs
                  s.WaitFor(Function() File.Exists(s.Dms("Algemeen", "Voorwaarden.txt")))
                  Assert.Single(Directory.GetFiles(s.Dms("Algemeen")))
                  Assert.Equal("Blauwe categorie", s.Mail("Offerte herzien").Categories)
+                 ' A file from the desktop is not taken.
+                 Session.Raise(pane.TreeViewAlg, "OnDragDrop", New DragEventArgs(New DataObject(DataFormats.FileDrop, {"/tmp/Voorwaarden.txt"}), 0, origin.X + target.X + 2, origin.Y + pane.PanelButtons.Height + 8 + target.Y + 2, DragDropEffects.Copy, DragDropEffects.Copy))
+                 ' A pane without its button bar ("general"): the mail is dropped on the pointed folder.
+                 Dim general As New UserControlOpenIMSAdvanced(s.Addin.toolkit, s.Addin, "general") With {.Dock = DockStyle.Fill}
+                 Dim box As New Form
+                 box.Controls.Add(general)
+                 box.Show()
+                 general.LoadData()
+                 Dim folder = general.TreeViewAlg.Nodes.Cast(Of TreeNode)().First(Function(n) n.Text = "Algemeen")
+                 Dim corner = general.PointToScreen(general.Location), saved = ""
+                 s.Answer(Of toDMSForm)(Sub(f)
+                                            saved = f.saveTo
+                                            f.btnCancel.PerformClick()
+                                        End Sub)
+                 Session.Raise(general.TreeViewAlg, "OnDragDrop", New DragEventArgs(New DataObject(DataFormats.Text, "Offerte herzien"), 0, corner.X + folder.Bounds.X + 2, corner.Y + 8 + folder.Bounds.Y + 2, DragDropEffects.Copy, DragDropEffects.Copy))
+                 s.WaitFor(Function() saved <> "")
+                 Assert.Equal(folder.Name, saved)
+                 box.Close()
              End Sub)
     End Sub
 

@@ -279,11 +279,12 @@ Namespace Microsoft.Office.Interop.Outlook
 
         ''' <summary>The first item matching a filter of the form [Property]='value' (case-insensitive), or Nothing.</summary>
         Public Function Find(Filter As String) As Object
-            Dim m = Regex.Match(Filter, "^\s*\[(\w+)\]\s*=\s*'(.*)'\s*$")
+            ' A quoted value holds an apostrophe as two, as in the mail client's filters.
+            Dim m = Regex.Match(Filter, "^\s*\[(\w+)\]\s*=\s*'((?:[^']|'')*)'\s*$")
             If Not m.Success Then Throw New ArgumentException("Unsupported filter: " & Filter)
             Return List.FirstOrDefault(Function(i)
                                            Dim p = i.GetType().GetProperty(m.Groups(1).Value, BindingFlags.IgnoreCase Or BindingFlags.Public Or BindingFlags.Instance)
-                                           Return p IsNot Nothing AndAlso String.Equals(CStr(p.GetValue(i)), m.Groups(2).Value, StringComparison.OrdinalIgnoreCase)
+                                           Return p IsNot Nothing AndAlso String.Equals(CStr(p.GetValue(i)), m.Groups(2).Value.Replace("''", "'"), StringComparison.OrdinalIgnoreCase)
                                        End Function)
         End Function
     End Class
