@@ -672,10 +672,15 @@ Class toDMS ' Uploader
             originalMailsubject = Nothing
             Log.WriteToLog(ex)
         End Try
-        ' The subject is read before the wrapper is released. After that, every draft with this
-        ' subject is deleted through a Redemption session that reuses Outlook's MAPI session.
-        originalMailsubject = emailmessage.Subject
-        Marshal.ReleaseComObject(emailmessage)
+        ' The subject is read before the wrapper is released (without a given message, the title
+        ' that was searched for). After that, every draft with this subject is deleted through a
+        ' Redemption session that reuses Outlook's MAPI session.
+        If emailmessage Is Nothing Then
+            originalMailsubject = emailtitle
+        Else
+            originalMailsubject = emailmessage.Subject
+            Marshal.ReleaseComObject(emailmessage)
+        End If
         GC.Collect()
         GC.WaitForPendingFinalizers()
         Dim outlookDraft As Redemption.RDOSession = CreateObject("Redemption.RDOSession")
@@ -764,7 +769,7 @@ Class toDMS ' Uploader
             GC.WaitForPendingFinalizers()
             If attCount = 0 Then
                 MsgBox(toolkit.ML("Er zijn geen bijlagen gevonden", "There are no attachments found"), vbOKOnly, toolkit.ML("Geen Bijlagen", "No Attachments"))
-
+                toolkit.runNextThread()
                 Exit Sub
             End If
 
@@ -830,7 +835,7 @@ Class toDMS ' Uploader
             l = Nothing
             objMsgboxReturn = Nothing
             att = Nothing
-
+            toolkit.runNextThread()
         End Try
         Log.WriteToLogExtra("toDMS: Stop UploadAttachmentsSelectedMails")
 
@@ -862,6 +867,7 @@ Class toDMS ' Uploader
 
             If toolkit.CheckSettings() = False Then
                 Log.WriteToLog("Transferagent settings are incomplete.")
+                toolkit.runNextThread()
                 Exit Sub
             End If
 
@@ -944,7 +950,7 @@ Class toDMS ' Uploader
                                     writemanifest(strFullName, objSafeItem1, "msg", Mid(folder.WebViewURL, 11))
 
                                 ElseIf (att.MessageClass = "IPM.Document" Or Left$(att.MessageClass, 12) = "IPM.Document") Then
-                                    For Each att506 As Outlook.Attachment In objSafeItem1.Attachments
+                                    For Each att506 As Redemption.Attachment In objSafeItem1.Attachments
                                         strworkid = StGuidGen()
                                         strVarPart = strworkid
                                         strFullName = l & strVarPart
@@ -1561,6 +1567,8 @@ Class toDMS ' Uploader
         Dim strExt As String
         Dim strFileName As String = strname
         etxlen = InStrRev(strFileName, ".")
+        ' A name without a dot is all NAME, with an empty TYPE.
+        If etxlen = 0 Then etxlen = Len(strFileName) + 1
         strExt = Mid(strFileName, etxlen + 1)
 
         Dim filename As String = Left(strname, etxlen - 1)
@@ -1662,6 +1670,8 @@ Class toDMS ' Uploader
         Dim strExt As String
         Dim strFileName As String = strname
         etxlen = InStrRev(strFileName, ".")
+        ' A name without a dot is all NAME, with an empty TYPE.
+        If etxlen = 0 Then etxlen = Len(strFileName) + 1
         strExt = Mid(strFileName, etxlen + 1)
         Dim parentItem As Outlook.MailItem = objItem.Parent
         Dim objSafeMailItem As Redemption.SafeMailItem = CreateObject("Redemption.SafeMailItem")

@@ -121,6 +121,17 @@ Public Class ToDMSRules
              End Sub)
     End Sub
 
+    ''' <summary>The attachments of the selection: a name without a dot is all NAME with an empty TYPE, and the
+    ''' attachments after it are staged too.</summary>
+    <Fact>
+    Public Sub Attachments_NameWithoutDot()
+        s.Ui(Sub()
+                 s.Explorer.SelectItems({s.NewMail("Zonder punt", "LEESMIJ", "Notitie.txt")})
+                 Dim dir = s.Staged(Sub() s.Run(New toDMS().getThread(s.Explorer.Selection, 1, s.Addin.toolkit)))
+                 Assert.Equal("LEESMIJ.|Notitie.txt", RulesSession.StagedNames(dir))
+             End Sub)
+    End Sub
+
     ''' <summary>processServerSide: a reply listing skipped files before " ok" is shown ("Overgeslagen items") and the
     ''' job ends well; a reply without "ok" (a wrong session key) raises, so mode 1 keeps the original mail, which the
     ''' same job deletes once the server confirms.</summary>
