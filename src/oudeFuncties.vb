@@ -125,17 +125,17 @@ Module oudeFuncties
 
                 vergelijk = Split(documentItem.FormDescription.Comment, vbNewLine)
 
-                ' Versions compare as text, not as numbers. Equal or older clears documentItem
-                ' (already present). Newer keeps it, so the attachment gets replaced below.
+                ' Versions compare as numbers (10 is newer than 9). Equal or older clears
+                ' documentItem (already present). Newer keeps it, so the attachment gets replaced below.
                 If vergelijk(0) = guid Then
                     If vergelijk(1) = version Then
                         update = False
                         documentItem = Nothing
 
-                    ElseIf vergelijk(1) > version Then
+                    ElseIf Val(vergelijk(1)) > Val(version) Then
                         update = False
                         documentItem = Nothing
-                    ElseIf vergelijk(1) < version Then
+                    ElseIf Val(vergelijk(1)) < Val(version) Then
                         update = False
                     End If
                 End If
