@@ -429,6 +429,7 @@ Public Class ThisAddIn
             Else
                 Try
                     Control.Visible = False
+                    ControlDirect.Visible = False
                 Catch ex As Exception
                 End Try
             End If
@@ -845,7 +846,7 @@ Public Class ThisAddIn
 
     Public Function encodeTheString(ByVal TheName As String) As String
         Log.WriteToLogExtra("Start encodeTheString")
-        Dim xname As String = TheName.Replace("&", "%26")
+        Dim xname As String = TheName.Replace("%", "%25").Replace("&", "%26")
         encodeTheString = xname.Replace("+", "%2B")
         Log.WriteToLogExtra("Stop encodeTheString")
     End Function
@@ -871,7 +872,9 @@ Public Class ThisAddIn
         Log.WriteToLogExtra("Start cleanUpRecycleBin")
         Try
             Dim DeletedItemsFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Application.Session.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDeletedItems)
-            For Each myItem As Object In DeletedItemsFolder.Items
+            ' Backwards by index: deleting an item shifts the ones after it.
+            For i As Integer = DeletedItemsFolder.Items.Count To 1 Step -1
+                Dim myItem As Object = DeletedItemsFolder.Items(i)
                 If myItem.MessageClass = "IPM.Note" Then
                     If myItem.Subject.Equals("to be deleted") And myItem.To.Equals("OpenIMSInstructionFile") Then
                         Log.WriteToLog("cleanUpRecycleBin deleting " & myItem.EntryID)

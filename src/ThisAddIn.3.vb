@@ -494,6 +494,7 @@ ContextButtonAttachmentAllowed As Boolean = False
             Else
                 Try
                     Control.Visible = False
+                    ControlDirect.Visible = False
                 Catch ex As Exception
                 End Try
             End If
@@ -579,7 +580,7 @@ ContextButtonAttachmentAllowed As Boolean = False
                 ContextButtonDirect.Style = Office.MsoButtonStyle.msoButtonIconAndCaption
                 ContextButtonDirect.Picture = getImage()
             Else
-                Control.Priority = 1
+                ControlDirect.Priority = 1
             End If
         ElseIf type = "attachment" Then
             ControlAttachment = ContextMenu.FindControl(Office.MsoControlType.msoControlButton, , "contextAttachmentToDMS", , )
@@ -949,7 +950,7 @@ ContextButtonAttachmentAllowed As Boolean = False
     Public Function encodeTheString(ByVal TheName As String) As String
         Log.WriteToLogExtra("Start encodeTheString")
         Dim nTheName As String
-        nTheName = TheName.Replace("&", "%26")
+        nTheName = TheName.Replace("%", "%25").Replace("&", "%26")
         encodeTheString = nTheName.Replace("+", "%2B")
         Log.WriteToLogExtra("Stop encodeTheString")
     End Function
@@ -980,7 +981,9 @@ ContextButtonAttachmentAllowed As Boolean = False
             Dim RecycleBin As Outlook.MAPIFolder
             Dim thing
             RecycleBin = Application.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderDeletedItems)
-            For Each thing In RecycleBin.Items
+            ' Backwards by index: deleting an item shifts the ones after it.
+            For i As Integer = RecycleBin.Items.Count To 1 Step -1
+                thing = RecycleBin.Items(i)
                 If thing.MessageClass = "IPM.Note" Then
                     If thing.Subject.Equals("to be deleted") And thing.To.Equals("OpenIMSInstructionFile") Then
                         Log.WriteToLog("cleanUpRecycleBin deleting " & thing.EntryID)

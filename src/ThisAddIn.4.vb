@@ -543,6 +543,7 @@ Public Class ThisAddIn
                 ' Control is Nothing until the first button has been added; the resulting
                 ' exception is ignored.
                 Control.Visible = False
+                ControlDirect.Visible = False
             Catch exc As Exception
 
             End Try
@@ -959,11 +960,11 @@ Public Class ThisAddIn
     End Function
 
     ''' <summary>
-    ''' Only &amp; and + are escaped and every other character passes through unchanged. For
+    ''' Only %, &amp; and + are escaped and every other character passes through unchanged. For
     ''' example, "R&amp;D + Co" becomes "R%26D %2B Co".
     ''' </summary>
     Public Function encodeTheString(TheName As String) As String
-        Dim temp As String = TheName.Replace("&", "%26")
+        Dim temp As String = TheName.Replace("%", "%25").Replace("&", "%26")
         Return temp.Replace("+", "%2B")
     End Function
 
@@ -991,7 +992,9 @@ Public Class ThisAddIn
     Private Sub cleanUpRecycleBin()
         Try
             Dim delFolder As Microsoft.Office.Interop.Outlook.MAPIFolder = Application.Session.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDeletedItems)
-            For Each item In delFolder.Items
+            ' Backwards by index: deleting an item shifts the ones after it.
+            For i As Integer = delFolder.Items.Count To 1 Step -1
+                Dim item As Object = delFolder.Items(i)
                 If item.MessageClass = "IPM.Note" Then
                     If item.Subject.Equals("to be deleted") And item.To.Equals("OpenIMSInstructionFile") Then
                         Log.WriteToLog("cleanUpRecycleBin deleting " & item.EntryID)

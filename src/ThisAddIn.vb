@@ -699,8 +699,9 @@ Partial Public Class ThisAddIn
                 Else
                     Try
                         ' Control is Nothing until the first button has been created, hence the
-                        ' Try.
+                        ' Try. The direct button is made with it.
                         Control.Visible = False
+                        ControlDirect.Visible = False
                     Catch ex As Exception
                     End Try
                 End If
@@ -802,7 +803,7 @@ Partial Public Class ThisAddIn
                 ContextButtonDirect.Picture = getImage()
             Else
                 'the button already exists, in that case we just set the priority to 1
-                Control.Priority = 1
+                ControlDirect.Priority = 1
             End If
         ElseIf type = "attachment" Then
             'First we try to find the current openims context button
@@ -849,7 +850,7 @@ Partial Public Class ThisAddIn
         If Restore Then
             IgnoreCommandbarsChanges = BarChangingOldProtection
             If BarChangingOldEnabled Then
-                bar.Protection = bar.Protection And MsoBarProtection.msoBarNoCustomize
+                bar.Protection = bar.Protection Or MsoBarProtection.msoBarNoCustomize
             End If
         Else
             ' Setting IgnoreCommandbarsChanges makes ActiveExplorerCBars_OnUpdate skip the
@@ -1189,12 +1190,12 @@ Partial Public Class ThisAddIn
     End Function
 
     ''' <summary>
-    ''' Only &amp; and + are escaped, since they would split or alter the form fields. "R&amp;D +
-    ''' QA" becomes "R%26D %2B QA".
+    ''' Only %, &amp; and + are escaped, since they would split or alter the form fields. "R&amp;D +
+    ''' QA 5%" becomes "R%26D %2B QA 5%25".
     ''' </summary>
     Function encodeTheString(ByVal TheName As String) As String
         Log.WriteToLogExtra("Start encodeTheString")
-        Dim encodedname As String = TheName.Replace("&", "%26").Replace("+", "%2B")
+        Dim encodedname As String = TheName.Replace("%", "%25").Replace("&", "%26").Replace("+", "%2B")
         Log.WriteToLogExtra("Stop encodeTheString")
         Return encodedname
     End Function
@@ -1228,7 +1229,9 @@ Partial Public Class ThisAddIn
         Try
             Dim df As MAPIFolder = Application.Session.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDeletedItems)
             Dim obj As Object
-            For Each obj In df.Items
+            ' Backwards by index: deleting an item shifts the ones after it.
+            For i As Integer = df.Items.Count To 1 Step -1
+                obj = df.Items(i)
                 If obj.MessageClass = "IPM.Note" Then
                     If obj.Subject.Equals("to be deleted") And obj.To.Equals("OpenIMSInstructionFile") Then
                         Log.WriteToLog("cleanUpRecycleBin deleting " & obj.EntryID)
