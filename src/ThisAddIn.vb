@@ -118,22 +118,22 @@ Partial Public Class ThisAddIn
         ' With strDisableNewInspector set to "yes", nothing here runs, including instruction mail
         ' handling.
         If Not toolkit.strDisableNewInspector.Equals("yes") Then
-            Dim objTemp As Object = Inspector.CurrentItem
-            Log.WriteToLog("Opened object (" + objTemp.MessageClass + ")")
-            If objTemp.MessageClass = "IPM.Note" Then
-                If objTemp.To = "OpenIMSInstructionFile" Then
-                    Dim str As String = objTemp.Body
+            Dim objCurrentItem As Object = Inspector.CurrentItem
+            Log.WriteToLog("Opened object (" + objCurrentItem.MessageClass + ")")
+            If objCurrentItem.MessageClass = "IPM.Note" Then
+                If objCurrentItem.To = "OpenIMSInstructionFile" Then
+                    Dim str As String = objCurrentItem.Body
                     Log.WriteToLog("colInspectors_NewInspector processedLinks.Contains(str): " + processedLinks.Contains(str).ToString)
                     If processedLinks.Contains(str) Then
                         ' cleanUpRecycleBin only removes Deleted Items whose subject is exactly
                         ' "to be deleted" and whose To is "OpenIMSInstructionFile". Both strings
                         ' must change together.
-                        objTemp.Subject = "to be deleted"
+                        objCurrentItem.Subject = "to be deleted"
                         ' Closing with olSave before Delete stores the new subject, so the deleted
                         ' copy carries the marker that cleanUpRecycleBin looks for.
-                        objTemp.close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olSave)
-                        objTemp.delete()
-                        objTemp = Nothing
+                        objCurrentItem.close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olSave)
+                        objCurrentItem.delete()
+                        objCurrentItem = Nothing
                         cleanUpRecycleBin()
                         Log.WriteToLog("colInspectors_NewInspector ignored and closed object")
                     Else
@@ -148,46 +148,46 @@ Partial Public Class ThisAddIn
                             ' The instruction text was copied into str first. Overwriting Subject
                             ' and Body here changes only what the user sees, not what the worker
                             ' receives.
-                            objTemp.Subject = toolkit.ML("Bericht niet sluiten", "Do not close this message")
-                            objTemp.Body = toolkit.ML("OpenIMS is bezig met het toevoegen van de geselecteerde bijlagen.", "OpenIMS is adding the selected attachments")
+                            objCurrentItem.Subject = toolkit.ML("Bericht niet sluiten", "Do not close this message")
+                            objCurrentItem.Body = toolkit.ML("OpenIMS is bezig met het toevoegen van de geselecteerde bijlagen.", "OpenIMS is adding the selected attachments")
                             ' ti.init is evaluated here, on the calling thread, and only its
-                            ' result is handed to startThread. Anything init does with objTemp
+                            ' result is handed to startThread. Anything init does with objCurrentItem
                             ' therefore happens before the worker starts.
-                            toolkit.startThread(ti.init(str, toolkit, objTemp))
+                            toolkit.startThread(ti.init(str, toolkit, objCurrentItem))
                             Log.WriteToLog("colInspectors_NewInspector thread added")
                         Catch ex As Exception
                             Log.WriteToLog("Exception #03 " + ex.Message + vbCrLf + ex.StackTrace)
                         End Try
                         ' Assigning to the WithEvents field hooks mail_Open for this item, so
                         ' every later attempt to open it is cancelled.
-                        mail = objTemp
+                        mail = objCurrentItem
                     End If
                 Else
                     DoMakeButtonsInspector(Inspector)
                     ' The mail window's ribbon shows the buttons of its view: "detail" when reading, "edit" when writing.
-                    openimsribbon.ToggleButtons(If(objTemp.Sent, "detail", "edit"))
+                    openimsribbon.ToggleButtons(If(objCurrentItem.Sent, "detail", "edit"))
                     ' Each ReleaseComObject returns the remaining wrapper count, and AndAlso runs
                     ' the next release only while that count is above zero. The wrapper is
                     ' released at most three times.
-                    If System.Runtime.InteropServices.Marshal.ReleaseComObject(objTemp) > 0 AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(objTemp) > 0 Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(objTemp)
+                    If System.Runtime.InteropServices.Marshal.ReleaseComObject(objCurrentItem) > 0 AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(objCurrentItem) > 0 Then
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(objCurrentItem)
                     End If
                     GC.WaitForPendingFinalizers()
                 End If
                 doc = Nothing
-            ElseIf Left(objTemp.MessageClass.ToString, 12) = "IPM.Document" Then
+            ElseIf Left(objCurrentItem.MessageClass.ToString, 12) = "IPM.Document" Then
                 ' mail and doc are reset so their WithEvents handlers only follow the item of the
                 ' latest inspector.
                 mail = Nothing
-                doc = objTemp
+                doc = objCurrentItem
             Else
                 mail = Nothing
                 doc = Nothing
             End If
-            ' By this point objTemp may be Nothing or a released wrapper, and then reading
+            ' By this point objCurrentItem may be Nothing or a released wrapper, and then reading
             ' MessageClass throws. The catch logs the plain text so the handler still finishes.
             Try
-                Log.WriteToLog("Closed object (" + objTemp.MessageClass + ")")
+                Log.WriteToLog("Closed object (" + objCurrentItem.MessageClass + ")")
             Catch ex As Exception
                 Log.WriteToLog("Closed object")
             End Try
@@ -321,23 +321,23 @@ Partial Public Class ThisAddIn
 
             If Application.ActiveExplorer Is Nothing Then
                 Log.WriteToLog("Application_Startup: Application.ActiveExplorer Is Nothing")
-                Dim ci = New Object
-                Dim cim = ""
+                Dim objCurrentItem = New Object
+                Dim msgclass = ""
                 Try
-                    ci = Application.ActiveInspector.CurrentItem
-                    cim = ci.MessageClass
+                    objCurrentItem = Application.ActiveInspector.CurrentItem
+                    msgclass = objCurrentItem.MessageClass
                 Catch ex As Exception
                     Log.WriteToLog("Error while starting plugin without quit: " + ex.Message)
                 End Try
-                If cim = "IPM.Note" Then
-                    If ci.To = "OpenIMSInstructionFile" Then
-                        Dim str As String = ci.Body
+                If msgclass = "IPM.Note" Then
+                    If objCurrentItem.To = "OpenIMSInstructionFile" Then
+                        Dim str As String = objCurrentItem.Body
                         Log.WriteToLog("Application_Startup processedLinks.Contains(str): " + processedLinks.Contains(str).ToString())
                         If processedLinks.Contains(str) Then
-                            ci.Subject = "to be deleted"
-                            ci.close(Outlook.OlInspectorClose.olSave)
-                            ci.delete()
-                            ci = Nothing
+                            objCurrentItem.Subject = "to be deleted"
+                            objCurrentItem.close(Outlook.OlInspectorClose.olSave)
+                            objCurrentItem.delete()
+                            objCurrentItem = Nothing
                             cleanUpRecycleBin()
                             Log.WriteToLog("Application_Startup ignored and closed object")
                         Else
@@ -346,16 +346,16 @@ Partial Public Class ThisAddIn
                             inst = New Instructions
                             Log.WriteToLog("Application_Startup OpenIMSInstructionFile found: " + str.Trim())
                             Try
-                                ci.Subject = toolkit.ML("Bericht niet sluiten", "Do not close this message")
-                                ci.Body = toolkit.ML("OpenIMS is bezig met het toevoegen van de geselecteerde bijlagen.", "OpenIMS is adding the selected attachments")
-                                Dim thread = inst.init(str, toolkit, ci)
+                                objCurrentItem.Subject = toolkit.ML("Bericht niet sluiten", "Do not close this message")
+                                objCurrentItem.Body = toolkit.ML("OpenIMS is bezig met het toevoegen van de geselecteerde bijlagen.", "OpenIMS is adding the selected attachments")
+                                Dim thread = inst.init(str, toolkit, objCurrentItem)
                                 toolkit.startThread(thread)
                                 mail.Close(Microsoft.Office.Interop.Outlook.OlInspectorClose.olDiscard)
                                 Log.WriteToLog("Application_Startup OpenIMSInstructionFile thread added")
                             Catch ex As Exception
                                 Log.WriteToLog("Application_Startup OpenIMSInstructionFile Exception: " + ex.Message + ex.StackTrace)
                             End Try
-                            mail = CType(ci, Outlook.MailItem)
+                            mail = CType(objCurrentItem, Outlook.MailItem)
 
                         End If
                     Else
@@ -366,7 +366,7 @@ Partial Public Class ThisAddIn
                     mail = Nothing
                     doc = Nothing
                 End If
-                ci = Nothing
+                objCurrentItem = Nothing
             Else
                 If Not ConnectionCheck() Then
                     Exit Sub
@@ -619,22 +619,22 @@ Partial Public Class ThisAddIn
                     MsgBox(ex.Message + ex.StackTrace)
                 End Try
             ElseIf ctrl.Tag = buttonMailToDMSIn.Tag Or ctrl.Tag = TagMailToDMSIn Then
-                Dim ff As DestinationFolder = toolkit.getDestFolder
-                ff.addin = Me
+                Dim destfolderform As DestinationFolder = toolkit.getDestFolder
+                destfolderform.addin = Me
                 Try
                     ' On failure the message is shown and the exception rethrown, so the outer
                     ' catch closes the form instead of showing it half-filled.
                     Try
-                        ff.updateRecentFolders2()
+                        destfolderform.updateRecentFolders2()
                     Catch ex As Exception
                         MsgBox(ex.Message)
                         Throw ex
                     End Try
-                    ff.Show()
+                    destfolderform.Show()
                     ' The form is modeless; its selection is set after Show.
-                    ff.setSelection(Application.ActiveExplorer.Selection)
+                    destfolderform.setSelection(Application.ActiveExplorer.Selection)
                 Catch ex As Exception
-                    ff.Close()
+                    destfolderform.Close()
                 End Try
             ElseIf ctrl.Tag = TagAddAttachments Then
                 'Mail to DMS completely
@@ -676,8 +676,8 @@ Partial Public Class ThisAddIn
     Dim Control As Microsoft.Office.Core.CommandBarControl
     Dim ControlAttachment As Microsoft.Office.Core.CommandBarControl
     Dim IgnoreCommandbarsChanges As Boolean
-    Dim BarChangingOldProtection As Boolean
-    Dim BarChangingOldEnabled As Boolean
+    Dim PreviousIgnoreCommandbarsChanges As Boolean
+    Dim CommandbarProtection As Boolean
 
     ''' <summary>
     ''' OnUpdate fires repeatedly. Buttons are added only when the selection holds suitable items,
@@ -848,19 +848,19 @@ Partial Public Class ThisAddIn
     Private Sub ChangingBar(ByVal bar As Microsoft.Office.Core.CommandBar, ByVal Restore As Boolean)
         Log.WriteToLogExtra("Start ChangingBar bool=" + Restore.ToString)
         If Restore Then
-            IgnoreCommandbarsChanges = BarChangingOldProtection
-            If BarChangingOldEnabled Then
+            IgnoreCommandbarsChanges = PreviousIgnoreCommandbarsChanges
+            If CommandbarProtection Then
                 bar.Protection = bar.Protection Or MsoBarProtection.msoBarNoCustomize
             End If
         Else
             ' Setting IgnoreCommandbarsChanges makes ActiveExplorerCBars_OnUpdate skip the
             ' OnUpdate events raised by the add-in's own edits.
-            BarChangingOldProtection = IgnoreCommandbarsChanges
+            PreviousIgnoreCommandbarsChanges = IgnoreCommandbarsChanges
             IgnoreCommandbarsChanges = True
-            BarChangingOldEnabled = (bar.Protection And MsoBarProtection.msoBarNoCustomize) <> 0
-            ' msoBarNoCustomize is cleared only when it was set, and BarChangingOldEnabled
+            CommandbarProtection = (bar.Protection And MsoBarProtection.msoBarNoCustomize) <> 0
+            ' msoBarNoCustomize is cleared only when it was set, and CommandbarProtection
             ' remembers that it was.
-            If BarChangingOldEnabled Then
+            If CommandbarProtection Then
                 bar.Protection = bar.Protection And (Not MsoBarProtection.msoBarNoCustomize)
             End If
         End If
@@ -899,7 +899,6 @@ Partial Public Class ThisAddIn
 
     Private Sub explorer_SelectionChange() Handles explorer.SelectionChange
         Log.WriteToLogExtra("Start explorer_SelectionChange")
-        Dim test As Outlook.Explorer = Application.ActiveExplorer
         If Not toolkit.strLastMinuteItemCheck.Equals("yes") Then updatebuttonstatus()
         Log.WriteToLogExtra("Stop explorer_SelectionChange")
     End Sub
@@ -911,10 +910,10 @@ Partial Public Class ThisAddIn
     Private Sub explorer_FolderSwitch() Handles explorer.FolderSwitch
         Log.WriteToLogExtra("Start explorer_FolderSwitch")
         If Not (panelToShow = "none") Then
-            Dim test As Outlook.Explorer = Application.ActiveExplorer
+            Dim activeExplorer As Outlook.Explorer = Application.ActiveExplorer
             Try
                 Dim visible As String = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\OpenIMS\Settings", "OpenIMSPanelVisible", Nothing)
-                If test.CurrentFolder.DefaultMessageClass = "IPM.Note" Then
+                If activeExplorer.CurrentFolder.DefaultMessageClass = "IPM.Note" Then
                     If Not taskpane Is Nothing Then
                         If (Not taskpane.Visible) And Not visible = "no" Then
                             taskpane.Visible() = True
@@ -967,7 +966,7 @@ Partial Public Class ThisAddIn
                 ' This path needs both new-inspector handling enabled and
                 ' SentEmailToSpecifiedFolder, and it asks the user before showing the folder form.
                 If (Not toolkit.strDisableNewInspector.Equals("yes")) And SentEmailToSpecifiedFolder Then
-                    Dim ff As DestinationFolder
+                    Dim destfolderform As DestinationFolder
                     Log.WriteToLog("ItemSend event: subject contains requirement NOT met")
                     ' The cached connected flag is checked first, so no server call is made while
                     ' the last probe failed.
@@ -975,23 +974,23 @@ Partial Public Class ThisAddIn
                         Exit Sub
                     End If
 
-                    ff = toolkit.getDestFolder
+                    destfolderform = toolkit.getDestFolder
                     r = ConnectionCheck()
                     If Not r Then Exit Sub
                     If Item.MessageClass <> "IPM.Note" Then Exit Sub
-                    ff.addin = Me
+                    destfolderform.addin = Me
                     If MsgBox(toolkit.ML("Deze e-mail in het DMS plaatsen?", "Put this e-mail in the DMS?"), MsgBoxStyle.YesNo, toolkit.ML("OpenIMS Outlook registratie", "OpenIMS Outlook registration")) = MsgBoxResult.Yes Then
                         Try
                             Try
-                                ff.updateRecentFolders2()
+                                destfolderform.updateRecentFolders2()
                             Catch ex As Exception
                                 MsgBox(ex.Message)
                                 Throw ex
                             End Try
-                            ff.setEmail(Item)
-                            ff.Show()
+                            destfolderform.setEmail(Item)
+                            destfolderform.Show()
                         Catch ex As Exception
-                            ff.Close()
+                            destfolderform.Close()
                         End Try
                         'save email to dms
                     End If
@@ -1097,8 +1096,7 @@ Partial Public Class ThisAddIn
     ''' </summary>
     Public Function getMetadataFields() As String
         Log.WriteToLogExtra("Start getMetadataFields")
-        Dim r As String = ""
-        r = metaFields
+        Dim r As String = metaFields
         If LoadExtraMetaFields And metaFields Is Nothing Then
             'Read the metafields
             Try
@@ -1115,8 +1113,7 @@ Partial Public Class ThisAddIn
     Dim metaFieldsSentItems As String
     Public Function getSentItemMetadataFields() As String
         Log.WriteToLogExtra("Start getSentItemMetadataFields")
-        Dim r As String = ""
-        r = metaFieldsSentItems
+        Dim r As String = metaFieldsSentItems
         If LoadMetaFieldsSentItems And metaFieldsSentItems Is Nothing Then
             'Read the metafields
             Try
@@ -1136,8 +1133,7 @@ Partial Public Class ThisAddIn
     Dim metaFieldsPlaceBy As String
     Public Function getPlaceUsingMetadataFields() As String
         Log.WriteToLogExtra("Start getPlaceUsingMetadataFields")
-        Dim r As String = ""
-        r = metaFieldsPlaceBy
+        Dim r As String = metaFieldsPlaceBy
         If LoadMetaFieldsPlaceBy And metaFieldsPlaceBy Is Nothing Then
             'Read the metafields
             Try
@@ -1154,8 +1150,7 @@ Partial Public Class ThisAddIn
     Dim categoryList As String
     Public Function getCategoryList() As String
         Log.WriteToLogExtra("Start getCategoryList")
-        Dim r As String = ""
-        r = categoryList
+        Dim r As String = categoryList
         If LoadCategories And categoryList Is Nothing Then
             'Read the category list
             Try
@@ -1253,9 +1248,9 @@ Partial Public Class ThisAddIn
     ''' explorer_FolderSwitch. Outside mail folders nothing changes.
     ''' </summary>
     Sub TogglePanel()
-        Dim test As Outlook.Explorer = Application.ActiveExplorer
+        Dim activeExplorer As Outlook.Explorer = Application.ActiveExplorer
         Try
-            If test.CurrentFolder.DefaultMessageClass = "IPM.Note" Then
+            If activeExplorer.CurrentFolder.DefaultMessageClass = "IPM.Note" Then
                 If taskpane.Visible Then
                     taskpane.Visible = False
                     My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\OpenIMS\Settings", "OpenIMSPanelVisible", "no", Microsoft.Win32.RegistryValueKind.String)
