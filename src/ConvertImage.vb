@@ -10,9 +10,7 @@ Public Class ConvertImage
     End Sub
 
     Public Shared Function Convert(ByVal [Image] As System.Drawing.Image) As stdole.IPictureDisp
-        Dim pic As stdole.IPictureDisp
-        pic = DirectCast(AxHost.GetIPictureFromPicture([Image]), stdole.IPictureDisp)
-        Return pic
+        Return DirectCast(AxHost.GetIPictureFromPicture([Image]), stdole.IPictureDisp)
     End Function
 
 End Class
