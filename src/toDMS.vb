@@ -402,9 +402,8 @@ Class toDMS ' Uploader
         Dim objSafeItem As Redemption.SafeMailItem = Nothing
         Dim dtupdate, l As String
         Dim fCount As Integer
-        Dim objMsgboxReturn As String
+        Dim strMessage As String
         Dim objMailItem As Outlook.MailItem
-        Dim strWorkID As String
         Dim strVarPart As String
         Dim x As Integer
         Dim originalMailsubject As String
@@ -477,8 +476,8 @@ Class toDMS ' Uploader
                         End Try
                     Next
                 End If
-                If (fCount = 1) Then objMsgboxReturn = toolkit.ML(" bestand", " file") Else objMsgboxReturn = toolkit.ML(" bestanden", " files")
-                form.changeStatus(fCount & objMsgboxReturn & toolkit.ML(" te gaan.", " to go."), False)
+                If (fCount = 1) Then strMessage = toolkit.ML(" bestand", " file") Else strMessage = toolkit.ML(" bestanden", " files")
+                form.changeStatus(fCount & strMessage & toolkit.ML(" te gaan.", " to go."), False)
                 fCount = fCount - 1
 
                 Log.WriteToLog("Uploading attachments mode:" & Me.indexMode)
@@ -498,8 +497,7 @@ Class toDMS ' Uploader
                         For Each att In objSafeItem.Attachments
 
                             If att.Position >= 0 Then
-                                strWorkID = StGuidGen()
-                                strVarPart = strWorkID
+                                strVarPart = StGuidGen()
                                 Dim etxlen As Long
                                 Dim strExt As String
                                 Dim strFileName As String = att.FileName
@@ -596,8 +594,7 @@ Class toDMS ' Uploader
                     l = l & strUserName & "\"
 
                     Dim subject As String = objMailItem.Subject
-                    strWorkID = StGuidGen()
-                    strVarPart = strWorkID
+                    strVarPart = StGuidGen()
                     Dim strFullName As String = l & strVarPart
                     objSafeItem = CreateObject("Redemption.SafeMailItem")
 
@@ -665,9 +662,8 @@ Class toDMS ' Uploader
             dtupdate = Nothing
             l = Nothing
             fCount = Nothing
-            objMsgboxReturn = Nothing
+            strMessage = Nothing
             objMailItem = Nothing
-            strWorkID = Nothing
             x = Nothing
             originalMailsubject = Nothing
             Log.WriteToLog(ex)
@@ -683,9 +679,9 @@ Class toDMS ' Uploader
         End If
         GC.Collect()
         GC.WaitForPendingFinalizers()
-        Dim outlookDraft As Redemption.RDOSession = CreateObject("Redemption.RDOSession")
-        outlookDraft.MAPIOBJECT = addin.Application.Session.MAPIOBJECT
-        mailFolder = outlookDraft.GetDefaultFolder(Redemption.rdoDefaultFolders.olFolderDrafts)
+        Dim rdoSession As Redemption.RDOSession = CreateObject("Redemption.RDOSession")
+        rdoSession.MAPIOBJECT = addin.Application.Session.MAPIOBJECT
+        mailFolder = rdoSession.GetDefaultFolder(Redemption.rdoDefaultFolders.olFolderDrafts)
         Log.WriteToLogExtra("toDMS: Start clean copied mails from draft folder")
         For Each mail As Redemption.RDOMail In mailFolder.Items
             If mail.Subject = originalMailsubject Then
@@ -708,7 +704,7 @@ Class toDMS ' Uploader
         Dim attCount As Integer
         Dim objSafeItem As Redemption.SafeMailItem
         Dim strFullNameatmt, l, strVarPart As String
-        Dim objMsgboxReturn As String
+        Dim strMessage As String
         Dim att As Redemption.Attachment
 
         Try
@@ -785,11 +781,11 @@ Class toDMS ' Uploader
                             If att.Position >= 0 Then
 
                                 If (attCount = 1) Then
-                                    objMsgboxReturn = toolkit.ML(" bestand", " file")
+                                    strMessage = toolkit.ML(" bestand", " file")
                                 Else
-                                    objMsgboxReturn = toolkit.ML(" bestanden", " files")
+                                    strMessage = toolkit.ML(" bestanden", " files")
                                 End If
-                                form.changeStatus(attCount & objMsgboxReturn & toolkit.ML(" te gaan.", " to go"), False)
+                                form.changeStatus(attCount & strMessage & toolkit.ML(" te gaan.", " to go"), False)
 
                                 strVarPart = StGuidGen()
 
@@ -833,7 +829,7 @@ Class toDMS ' Uploader
             objSafeItem = Nothing
             strFullNameatmt = Nothing
             l = Nothing
-            objMsgboxReturn = Nothing
+            strMessage = Nothing
             att = Nothing
             toolkit.runNextThread()
         End Try
@@ -849,9 +845,9 @@ Class toDMS ' Uploader
     Public Sub AutoFolderToDMS()
 
         Log.WriteToLogExtra("toDMS: Start AutoFolderToDMS")
-        Dim strworkid, strVarPart, strFullName As String
+        Dim strVarPart, strFullName As String
         Dim fCount As Integer
-        Dim objMsgboxReturn As String
+        Dim strMessage As String
         Try
             fCount = folder.Items.Count
             Dim objSafeItem1 As Redemption.SafeMailItem
@@ -898,13 +894,13 @@ Class toDMS ' Uploader
             End If
 
             Try
-                Dim att As Object
+                Dim objItem As Object
                 Dim intMailCount As Integer = 0
-                For Each att In folder.Items
+                For Each objItem In folder.Items
                     ' IPM.Note items are staged as whole messages. IPM.Document items have their
                     ' attachments staged instead. Flagging applies only to messages.
-                    If ((att.MessageClass = "IPM.Note") Or (att.MessageClass = "IPM.Document") Or (Left$(att.MessageClass, 12) = "IPM.Document")) Then
-                        objSafeItem1.Item = att
+                    If ((objItem.MessageClass = "IPM.Note") Or (objItem.MessageClass = "IPM.Document") Or (Left$(objItem.MessageClass, 12) = "IPM.Document")) Then
+                        objSafeItem1.Item = objItem
                         ' FormDescription.Comment holds the EntryID of the folder the item was
                         ' last offered from. An item already marked for this folder is skipped, so
                         ' each item is asked about once per folder. The mark is saved before the
@@ -916,7 +912,7 @@ Class toDMS ' Uploader
                             objSafeItem1.Save()
                             If MsgBox(objSafeItem1.Subject & vbNewLine & toolkit.ML("Wilt u dit bericht ook opslaan in het DMS?", "Do you want to save this message in the DMS too?"), vbYesNo, toolkit.ML("Berichten opslaan", "Saving messages")) = MsgBoxResult.Yes Then
                                 intMailCount = intMailCount + 1
-                                If (att.MessageClass = "IPM.Note") Then
+                                If (objItem.MessageClass = "IPM.Note") Then
                                     Dim color As Integer
                                     Dim postcolor As Integer
                                     Dim category As String
@@ -929,16 +925,15 @@ Class toDMS ' Uploader
 
                                         If category = "" Then
 
-                                            att.FlagIcon = color
+                                            objItem.FlagIcon = color
                                         ElseIf addin.retainSetCategory = False Then
-                                            att.Categories = category
+                                            objItem.Categories = category
                                         End If
-                                        att.Save()
+                                        objItem.Save()
                                     Catch ex As Exception
                                     End Try
 
-                                    strworkid = StGuidGen()
-                                    strVarPart = strworkid
+                                    strVarPart = StGuidGen()
                                     strFullName = l & strVarPart
 
                                     If (addin.forceHTMLBody = True) Then
@@ -949,22 +944,21 @@ Class toDMS ' Uploader
                                     ' 10 characters.
                                     writemanifest(strFullName, objSafeItem1, "msg", Mid(folder.WebViewURL, 11))
 
-                                ElseIf (att.MessageClass = "IPM.Document" Or Left$(att.MessageClass, 12) = "IPM.Document") Then
-                                    For Each att506 As Redemption.Attachment In objSafeItem1.Attachments
-                                        strworkid = StGuidGen()
-                                        strVarPart = strworkid
+                                ElseIf (objItem.MessageClass = "IPM.Document" Or Left$(objItem.MessageClass, 12) = "IPM.Document") Then
+                                    For Each att As Redemption.Attachment In objSafeItem1.Attachments
+                                        strVarPart = StGuidGen()
                                         strFullName = l & strVarPart
 
                                         Dim etxlen As Long
                                         Dim strExt As String
-                                        Dim strFileName As String = att506.FileName
+                                        Dim strFileName As String = att.FileName
                                         etxlen = InStrRev(strFileName, ".")
 
                                         strExt = Mid(strFileName, etxlen + 1)
 
-                                        att506.SaveAsFile(strFullName & "." & strExt)
+                                        att.SaveAsFile(strFullName & "." & strExt)
 
-                                        writemanifestforattachment(strFullName, objSafeItem1, att506.FileName, Mid(folder.WebViewURL, 11))
+                                        writemanifestforattachment(strFullName, objSafeItem1, att.FileName, Mid(folder.WebViewURL, 11))
                                     Next
                                 End If
 
@@ -976,12 +970,12 @@ Class toDMS ' Uploader
                 Next
                 If (intMailCount > 0) Then
                     If (intMailCount = 1) Then
-                        objMsgboxReturn = toolkit.ML(" bestand", " file")
+                        strMessage = toolkit.ML(" bestand", " file")
                     Else
-                        objMsgboxReturn = toolkit.ML(" bestanden", " files")
+                        strMessage = toolkit.ML(" bestanden", " files")
                     End If
 
-                    form.changeStatus(intMailCount & objMsgboxReturn & toolkit.ML(" te gaan.", " to go."), False)
+                    form.changeStatus(intMailCount & strMessage & toolkit.ML(" te gaan.", " to go."), False)
                     CallTransferAgent()
                     processServerSide()
                 End If
@@ -995,11 +989,10 @@ Class toDMS ' Uploader
             toolkit.runNextThread()
         Catch ex As Exception
 
-            strworkid = Nothing
             strVarPart = Nothing
             strFullName = Nothing
             fCount = Nothing
-            objMsgboxReturn = Nothing
+            strMessage = Nothing
             toolkit.runNextThread()
         End Try
         Log.WriteToLogExtra("toDMS: Stop AutoFolderToDMS")
@@ -1013,9 +1006,9 @@ Class toDMS ' Uploader
     ''' </summary>
     Public Sub UploadSelectedMailsTo()
         Log.WriteToLogExtra("toDMS: Start UploadSelectedMailsTo")
-        Dim strVarPart1, strVarPart2, l As String
+        Dim strVarPart, l As String
         Dim itemdeleted As Boolean
-        Dim objMsgboxReturn As String
+        Dim strMessage As String
         Dim objSafeMailItem As Redemption.SafeMailItem
 
         Try
@@ -1071,9 +1064,7 @@ Class toDMS ' Uploader
                     If (objItem.MessageClass = "IPM.Note") Then
                         Log.WriteToLog("obj found")
 
-                        Dim l1, strVarPart3 As String
-
-                        Dim groepid2 As Long
+                        Dim etxlen As Long
                         Dim extension As String
                         If indexMode = 2 Or indexMode = 3 Then
                             Dim attachmentfound As Boolean = False
@@ -1088,9 +1079,8 @@ Class toDMS ' Uploader
                                 For Each att In objSafeItem.Attachments
                                     If att.Position >= 0 Then
                                         Log.WriteToLog("atm found")
-                                        strVarPart1 = StGuidGen()
-                                        strVarPart2 = strVarPart1
-                                        Dim strFullNameatmt As String = l & strVarPart2
+                                        strVarPart = StGuidGen()
+                                        Dim strFullNameatmt As String = l & strVarPart
                                         Dim strName As String = att.FileName
 
                                         ' Key of this attachment in checkedlist: the mail's
@@ -1101,10 +1091,9 @@ Class toDMS ' Uploader
                                         ' field because List.Find passes only the element to
                                         ' FindAttachment. writemanifestforattachment looks the key
                                         ' up again, so the field must still hold this value then.
-                                        l1 = msgCount & strName & att.Index.ToString
-                                        groepid2 = InStrRev(strName, ".")
-                                        extension = Mid(strName, groepid2 + 1)
-                                        KeyToFind = l1
+                                        KeyToFind = msgCount & strName & att.Index.ToString
+                                        etxlen = InStrRev(strName, ".")
+                                        extension = Mid(strName, etxlen + 1)
 
                                         Dim shouldAdd As Boolean = False
                                         ' With an empty checkedlist every attachment qualifies
@@ -1112,12 +1101,12 @@ Class toDMS ' Uploader
                                         ' with a non-empty Name qualify, and that Name replaces
                                         ' the file name in the manifest.
                                         If chkcount > 0 Then
-                                            Dim strFullNameCheckedObj = checkedlist.Find(AddressOf FindAttachment)
-                                            If strFullNameCheckedObj IsNot Nothing Then
+                                            Dim checkedAttachment = checkedlist.Find(AddressOf FindAttachment)
+                                            If checkedAttachment IsNot Nothing Then
                                                 Log.WriteToLog("strFullNameCheckedObj found")
-                                                If strFullNameCheckedObj.Name <> "" Then
+                                                If checkedAttachment.Name <> "" Then
                                                     Log.WriteToLog("strFullNameCheckedObj Name found")
-                                                    strName = strFullNameCheckedObj.Name
+                                                    strName = checkedAttachment.Name
                                                     shouldAdd = True
                                                 End If
 
@@ -1258,12 +1247,12 @@ Class toDMS ' Uploader
                                 End Try
                             End If
 
-                            Dim l2 As String
+                            Dim strFullName As String
 
                             count = count + 1
                             Log.WriteToLog("Mail marked for upload")
-                            strVarPart3 = StGuidGen()
-                            l2 = l & strVarPart3
+                            strVarPart = StGuidGen()
+                            strFullName = l & strVarPart
 
                             ' Stripping acts only on the copy wrapped by objSafeMailItem. It
                             ' happens in mode 4, and in mode 3 unless ignoreStripAttachments is
@@ -1277,11 +1266,11 @@ Class toDMS ' Uploader
                             If (addin.forceHTMLBody = True) Then
                                 objSafeMailItem.BodyFormat = Outlook.OlBodyFormat.olFormatHTML
                             End If
-                            objSafeMailItem.SaveAs(l2 & ".msg", Missing.Value)
+                            objSafeMailItem.SaveAs(strFullName & ".msg", Missing.Value)
 
-                            Log.WriteToLog("Mail saved: " & l2 & ".msg")
+                            Log.WriteToLog("Mail saved: " & strFullName & ".msg")
 
-                            writemanifest(l2, objSafeMailItem, "msg", Me.saveTo)
+                            writemanifest(strFullName, objSafeMailItem, "msg", Me.saveTo)
 
                             If Me.indexMode = 1 Then
                                 Try
@@ -1294,14 +1283,14 @@ Class toDMS ' Uploader
                             Dim tempApp As New Microsoft.Office.Interop.Outlook.Application
                             Dim tempid As String = ""
                             Try
-                                Log.WriteToLog("Prep mail copy: " & l2 & ".msg")
+                                Log.WriteToLog("Prep mail copy: " & strFullName & ".msg")
                                 ' The copy gets a deleteme suffix and is saved. Its EntryID is
                                 ' kept so that the Redemption session below can find and delete it
                                 ' after the Outlook wrapper has been released.
                                 objmailitemcopy.Subject &= "deleteme"
                                 tempid = objmailitemcopy.EntryID
                                 objmailitemcopy.Save()
-                                Log.WriteToLog("Prep mail copy done: " & l2 & ".msg")
+                                Log.WriteToLog("Prep mail copy done: " & strFullName & ".msg")
                             Catch ex As Exception
                                 Log.WriteToLog(ex)
                             End Try
@@ -1309,17 +1298,17 @@ Class toDMS ' Uploader
                                 Marshal.ReleaseComObject(objmailitemcopy)
                                 GC.Collect()
                                 GC.WaitForPendingFinalizers()
-                                Dim objOlnFS As Redemption.RDOSession
+                                Dim rdoSession As Redemption.RDOSession
 
-                                objOlnFS = CreateObject("Redemption.RDOSession")
-                                objOlnFS.MAPIOBJECT = tempApp.Session.MAPIOBJECT
+                                rdoSession = CreateObject("Redemption.RDOSession")
+                                rdoSession.MAPIOBJECT = tempApp.Session.MAPIOBJECT
                                 Dim objRDOMail As Redemption.RDOMail
                                 Log.WriteToLog("Cleanup #1:")
                                 Try
                                     ' maildeleted is set as soon as the copy is found by ID,
                                     ' itemdeleted once a delete went through. The cleanup after
                                     ' the loop depends on both flags.
-                                    objRDOMail = objOlnFS.GetMessageFromID(tempid)
+                                    objRDOMail = rdoSession.GetMessageFromID(tempid)
                                     maildeleted = True
                                     objRDOMail.Delete(0)
                                     itemdeleted = True
@@ -1362,12 +1351,12 @@ Class toDMS ' Uploader
                 If (count > 0) Then
 
                     If (count = 1) Then
-                        objMsgboxReturn = toolkit.ML(" bestand", " file")
+                        strMessage = toolkit.ML(" bestand", " file")
                     Else
-                        objMsgboxReturn = toolkit.ML(" bestanden", " files")
+                        strMessage = toolkit.ML(" bestanden", " files")
                     End If
 
-                    form.changeStatus(count & objMsgboxReturn & toolkit.ML(" te gaan.", " to go."), False)
+                    form.changeStatus(count & strMessage & toolkit.ML(" te gaan.", " to go."), False)
 
                     CallTransferAgent()
 
@@ -1416,7 +1405,7 @@ Class toDMS ' Uploader
     Private Function retrieveAddresses(strNames As String, objItem As Redemption.SafeMailItem) As String
         Log.WriteToLogExtra("toDMS: Start retrieveAddresses")
 
-        Dim tProp As Redemption.SafeRecipient
+        Dim recipient As Redemption.SafeRecipient
         Dim tcount As Integer
         Dim retVal As String = ""
         If strNames <> "" Then
@@ -1430,10 +1419,10 @@ Class toDMS ' Uploader
                     Dim found As Boolean = False
 
                     For tcount = 1 To objItem.Recipients.Count
-                        tProp = objItem.Recipients.Item(tcount)
-                        If tProp.Name = values(intLoopIndex) Then
+                        recipient = objItem.Recipients.Item(tcount)
+                        If recipient.Name = values(intLoopIndex) Then
                             Try
-                                retVal &= tProp.AddressEntry.SMTPAddress
+                                retVal &= recipient.AddressEntry.SMTPAddress
                                 found = True
                             Catch ex As Exception
 
@@ -1560,7 +1549,6 @@ Class toDMS ' Uploader
     Private Sub writemanifestforattachment(strFilenameatmt As String, objItem As Redemption.SafeMailItem, strname As String, Optional targetDir As String = "")
         Log.WriteToLogExtra("toDMS: Start writemanifestforattachment(v1)")
         Dim objStreamWriter As StreamWriter
-        Dim FID As Integer = FreeFile()
         objStreamWriter = File.CreateText(strFilenameatmt & ".manifest")
 
         Dim etxlen As Long
@@ -1663,7 +1651,6 @@ Class toDMS ' Uploader
     Private Sub writemanifestforattachment(strFilenameatmt As String, objItem As Outlook.Attachment, strname As String, target As String, targettype As String)
         Log.WriteToLogExtra("toDMS: Start writemanifestforattachment(v2)")
         Dim objStreamWriter As StreamWriter
-        Dim FID As Integer = FreeFile()
         objStreamWriter = File.CreateText(strFilenameatmt & ".manifest")
 
         Dim etxlen As Long
@@ -1760,7 +1747,6 @@ Class toDMS ' Uploader
     Private Sub writemanifestforEmail(strFilenameatmt As String, objItem As Outlook.MailItem, strname As String, target As String, targettype As String)
         Log.WriteToLogExtra("toDMS: Start writemanifestforEmail")
         Dim objStreamWriter As StreamWriter
-        Dim FID As Integer = FreeFile()
         objStreamWriter = File.CreateText(strFilenameatmt & ".manifest")
 
         Dim etxlen As Long
@@ -2129,9 +2115,9 @@ Class toDMS ' Uploader
                 ' savetoDestinationType 1 targets a folder and 2 a file. Any other value writes no
                 ' manifest for the staged attachment.
                 If Me.savetoDestinationType = 1 Then
-                    writemanifestforattachment(strFullNameatmt, CType(attachment, Outlook.Attachment), attachment.FileName, CStr(Me.saveTo), "folder")
+                    writemanifestforattachment(strFullNameatmt, attachment, attachment.FileName, Me.saveTo, "folder")
                 ElseIf Me.savetoDestinationType = 2 Then
-                    writemanifestforattachment(strFullNameatmt, CType(attachment, Outlook.Attachment), attachment.FileName, CStr(Me.saveTo), "file")
+                    writemanifestforattachment(strFullNameatmt, attachment, attachment.FileName, Me.saveTo, "file")
                 End If
                 Beep()
                 CallTransferAgent()
@@ -2216,11 +2202,11 @@ Class toDMS ' Uploader
                     ' replaces an existing file. For destination types 1 and 2 its
                     ' TARGET/TARGETTYPE manifest therefore takes the place of the TARGETDIR
                     ' manifest written just above. For any other type the first manifest stays.
-                    writemanifestforEmail(strFullNameatmt, CType(email, Outlook.MailItem), email.Subject & ".msg", CStr(Me.saveTo), "folder")
+                    writemanifestforEmail(strFullNameatmt, email, email.Subject & ".msg", Me.saveTo, "folder")
                 ElseIf Me.savetoDestinationType = 2 Then
                     ' The .msg suffix makes the added dot the last one. The whole subject, dots
                     ' included, then becomes NAME and SUBJECT, and TYPE becomes msg.
-                    writemanifestforEmail(strFullNameatmt, CType(email, Outlook.MailItem), email.Subject & ".msg", CStr(Me.saveTo), "file")
+                    writemanifestforEmail(strFullNameatmt, email, email.Subject & ".msg", Me.saveTo, "file")
                 End If
                 Beep()
                 CallTransferAgent()
