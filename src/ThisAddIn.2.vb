@@ -89,7 +89,7 @@ Public Class ThisAddIn
     Public ProcessSentItemsRequiredFields As String = ""
     Public ProcessPlaceByMetadataRequiredFields As String = ""
     Private IgnoreCommandbarsChanges As Boolean
-    Private info As Boolean
+    Private PreviousIgnoreCommandbarsChanges As Boolean
     Private CommandBarProtection As Boolean
     Private useCustomWidthOpenImsPanel As Boolean = False
     Private customWidthOpenImsPanel As String = ""
@@ -124,12 +124,12 @@ Public Class ThisAddIn
                         Log.WriteToLog("colInspectors_NewInspector ignored and closed object")
                     Else
                         processedLinks.Add(str)
-                        Dim iii As New Instructions
+                        Dim inst As New Instructions
                         Log.WriteToLog("colInspectors_NewInspector OpenIMSInstructionFile found: " + str.Trim)
                         Try
                             objCurrentItem.Subject = toolkit.ML("Bericht niet sluiten", "Do not close this message")
                             objCurrentItem.Body = toolkit.ML("OpenIMS is bezig met het toevoegen van de geselecteerde bijlagen.", "OpenIMS is adding the selected attachments")
-                            toolkit.startThread(iii.init(str, toolkit, objCurrentItem))
+                            toolkit.startThread(inst.init(str, toolkit, objCurrentItem))
                             Log.WriteToLog("colInspectors_NewInspector thread added")
                         Catch ex As Exception
                             Log.WriteToLog("Exception #03 " + ex.Message + vbNewLine + ex.StackTrace)
@@ -222,7 +222,7 @@ Public Class ThisAddIn
     Public Sub explorer_SelectionChangeEvent()
         Log.WriteToLogExtra("Start explorer_SelectionChangeEvent")
         Try
-            Dim sub1 As String = Application.ActiveExplorer.Selection.Item(1).Subject
+            Dim subject As String = Application.ActiveExplorer.Selection.Item(1).Subject
             If panelToShow = "advanced" Or panelToShow = "contact" Or panelToShow = "advancedinv" Then
                 If controlOpenIMSAdvanced.PanelCenterSpec.Visible Then
                     Try
@@ -242,28 +242,28 @@ Public Class ThisAddIn
 
     Public Sub getActiveItemAndLoadContact()
         Log.WriteToLogExtra("Start getActiveItemAndLoadContact")
-        Dim str1 As String = ""
-        Dim str2 As String = ""
-        Dim str3 As String = ""
-        Dim str4 As String = ""
+        Dim subject As String = ""
+        Dim Name As String = ""
+        Dim entry As String = ""
+        Dim Address As String = ""
         Try
             Dim objCurrentItem
             objCurrentItem = Application.ActiveExplorer.Selection.Item(1)
             Dim SMail As Redemption.SafeMailItem = CreateObject("Redemption.SafeMailItem")
             SMail.Item = objCurrentItem
-            str1 = objCurrentItem.Subject
+            subject = objCurrentItem.Subject
 
-            str2 = SMail.Sender.Name
-            str4 = SMail.Sender.Address
+            Name = SMail.Sender.Name
+            Address = SMail.Sender.Address
 
-            str3 = objCurrentItem.EntryID
+            entry = objCurrentItem.EntryID
         Catch ex As Exception
         End Try
 
-        If str3 <> lastentry Then
-            controlOpenIMSAdvanced.loadContact(str1, str2, str4)
-            lastcontact = str2
-            lastentry = str3
+        If entry <> lastentry Then
+            controlOpenIMSAdvanced.loadContact(subject, Name, Address)
+            lastcontact = Name
+            lastentry = entry
         End If
         Log.WriteToLogExtra("Stop getActiveItemAndLoadContact")
     End Sub
@@ -297,17 +297,17 @@ Public Class ThisAddIn
         If (ConnectionCheck() = False) Then
             Exit Sub
         End If
-        Dim tag1 As String = ""
-        Dim tag2 As String = ""
-        Dim tag3 As String = ""
-        Dim tag4 As String = ""
-        Dim tag5 As String = ""
+        Dim TagMailToDMS As String = ""
+        Dim TagAttachmentToDMS As String = ""
+        Dim TagOverwriteExistingDocument As String = ""
+        Dim TagMailToDMSIn As String = ""
+        Dim TagAddAttachments As String = ""
         Try
-            tag1 = inspButtonMailToDMS.Tag
-            tag2 = inspButtonAttachmentToDMS.Tag
-            tag3 = inspButtonOverwriteExistingDocument.Tag
-            tag4 = inspButtonMailToDMSIn.Tag
-            tag5 = inspButtonAddAttachments.Tag
+            TagMailToDMS = inspButtonMailToDMS.Tag
+            TagAttachmentToDMS = inspButtonAttachmentToDMS.Tag
+            TagOverwriteExistingDocument = inspButtonOverwriteExistingDocument.Tag
+            TagMailToDMSIn = inspButtonMailToDMSIn.Tag
+            TagAddAttachments = inspButtonAddAttachments.Tag
 
         Catch ex As Exception
             Log.WriteToLog("Inspectorbuttons not defined yet")
@@ -316,21 +316,21 @@ Public Class ThisAddIn
 
         Log.WriteToLog("Button with tag " + ctrl.Tag + " was clicked in ThisAddIn.ButtonClick")
 
-        If ctrl.Tag = buttonMailToDMS.Tag Or ctrl.Tag = tag1 Then
+        If ctrl.Tag = buttonMailToDMS.Tag Or ctrl.Tag = TagMailToDMS Then
             Try
                 Dim td As New toDMS
                 toolkit.startThread(td.getThread(Application.ActiveExplorer.Selection, 2, toolkit))
             Catch ex As Exception
 
             End Try
-        ElseIf ctrl.Tag = buttonAttachmentToDMS.Tag Or ctrl.Tag = tag2 Then
+        ElseIf ctrl.Tag = buttonAttachmentToDMS.Tag Or ctrl.Tag = TagAttachmentToDMS Then
             Try
                 Dim td As New toDMS
                 toolkit.startThread(td.getThread(Application.ActiveExplorer.Selection, 1, toolkit))
             Catch ex As Exception
 
             End Try
-        ElseIf ctrl.Tag = buttonOverwriteExistingdocument.Tag Or ctrl.Tag = tag3 Then
+        ElseIf ctrl.Tag = buttonOverwriteExistingdocument.Tag Or ctrl.Tag = TagOverwriteExistingDocument Then
             Try
                 Dim attsel As New AttachmentSelect(toolkit)
                 attsel.setEmails(Application.ActiveExplorer.Selection)
@@ -360,7 +360,7 @@ Public Class ThisAddIn
             Catch ex As Exception
                 MsgBox(ex.Message + ex.StackTrace)
             End Try
-        ElseIf ctrl.Tag = buttonMailToDMSIn.Tag Or ctrl.Tag = tag4 Then
+        ElseIf ctrl.Tag = buttonMailToDMSIn.Tag Or ctrl.Tag = TagMailToDMSIn Then
             Dim df As DestinationFolder = toolkit.getDestFolder
             df.addin = Me
             Try
@@ -376,7 +376,7 @@ Public Class ThisAddIn
                 df.Close()
             End Try
 
-        ElseIf ctrl.Tag = tag5 Then
+        ElseIf ctrl.Tag = TagAddAttachments Then
             Log.WriteToLog("ThisAddIn.ButtonClick before AddAttachments 1")
             Try
                 Log.WriteToLog("ThisAddIn.ButtonClick before AddAttachments 2")
@@ -433,9 +433,9 @@ Public Class ThisAddIn
                 Catch ex As Exception
                 End Try
             End If
-            Dim aantal2 As Integer = toolkit.aantalItems(Application.ActiveExplorer.Selection, True)
-            If aantal2 > 0 Then
-                AddContextButton(ContextMenu, aantal2, "attachment")
+            Dim aantalatt As Integer = toolkit.aantalItems(Application.ActiveExplorer.Selection, True)
+            If aantalatt > 0 Then
+                AddContextButton(ContextMenu, aantalatt, "attachment")
             Else
                 Try
                     ControlAttachment.Visible = False
@@ -543,12 +543,12 @@ Public Class ThisAddIn
     Private Sub ChangingBar(ByVal bar As CommandBar, ByVal Restore As Boolean)
         Log.WriteToLogExtra("Start ChangingBar bool=" + Restore.ToString)
         If Restore Then
-            IgnoreCommandbarsChanges = info
+            IgnoreCommandbarsChanges = PreviousIgnoreCommandbarsChanges
             If CommandBarProtection Then
                 bar.Protection = bar.Protection Or MsoBarProtection.msoBarNoCustomize
             End If
         Else
-            info = IgnoreCommandbarsChanges
+            PreviousIgnoreCommandbarsChanges = IgnoreCommandbarsChanges
             IgnoreCommandbarsChanges = True
             CommandBarProtection = (bar.Protection And Microsoft.Office.Core.MsoBarProtection.msoBarNoCustomize) <> 0
             If CommandBarProtection Then
@@ -587,8 +587,8 @@ Public Class ThisAddIn
 
     Private Sub explorer_SelectionChange() Handles explorer.SelectionChange
         Log.WriteToLogExtra("Start explorer_SelectionChange")
-        Dim newExplorer As Outlook.Explorer
-        newExplorer = Application.ActiveExplorer
+        Dim activeExplorer As Outlook.Explorer
+        activeExplorer = Application.ActiveExplorer
         If Not toolkit.strLastMinuteItemCheck.Equals("yes") Then
             updatebuttonstatus()
         End If
@@ -599,13 +599,13 @@ Public Class ThisAddIn
     Private Sub explorer_FolderSwitch() Handles explorer.FolderSwitch
         Log.WriteToLogExtra("Start explorer_FolderSwitch")
         If panelToShow <> "none" Then
-            Dim newExplorer As Outlook.Explorer
-            newExplorer = Application.ActiveExplorer
+            Dim activeExplorer As Outlook.Explorer
+            activeExplorer = Application.ActiveExplorer
             Try
-                Dim pv As String = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\OpenIMS\Settings", "OpenIMSPanelVisible", Nothing)
-                If (newExplorer.CurrentFolder.DefaultMessageClass = "IPM.Note") Then
+                Dim visible As String = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\OpenIMS\Settings", "OpenIMSPanelVisible", Nothing)
+                If (activeExplorer.CurrentFolder.DefaultMessageClass = "IPM.Note") Then
                     If Not (taskpane Is Nothing) Then
-                        If Not taskpane.Visible And pv <> "no" Then
+                        If Not taskpane.Visible And visible <> "no" Then
                             taskpane.Visible = True
                         End If
                     End If
@@ -665,8 +665,8 @@ Public Class ThisAddIn
                         Exit Sub
                     End If
                     df.addin = Me
-                    Dim p As MsgBoxResult = MsgBox(toolkit.ML("Deze e-mail in het DMS plaatsen?", "Put this e-mail in the DMS?"), MsgBoxStyle.YesNo, toolkit.ML("OpenIMS Outlook registratie", "OpenIMS Outlook registration"))
-                    If p = MsgBoxResult.Yes Then
+                    Dim answer As MsgBoxResult = MsgBox(toolkit.ML("Deze e-mail in het DMS plaatsen?", "Put this e-mail in the DMS?"), MsgBoxStyle.YesNo, toolkit.ML("OpenIMS Outlook registratie", "OpenIMS Outlook registration"))
+                    If answer = MsgBoxResult.Yes Then
                         Try
                             Try
                                 df.updateRecentFolders2()
@@ -705,8 +705,8 @@ Public Class ThisAddIn
             buttonMailToDMS.Enabled = False
             buttonOverwriteExistingdocument.Enabled = False
         End If
-        Dim aantal2 As Integer = toolkit.aantalItems(Application.ActiveExplorer.Selection, True)
-        If aantal2 > 0 And allowUploads Then
+        Dim aantalatt As Integer = toolkit.aantalItems(Application.ActiveExplorer.Selection, True)
+        If aantalatt > 0 And allowUploads Then
             buttonAttachmentToDMS.Enabled = True
         Else
             buttonAttachmentToDMS.Enabled = False
@@ -846,8 +846,8 @@ Public Class ThisAddIn
 
     Public Function encodeTheString(ByVal TheName As String) As String
         Log.WriteToLogExtra("Start encodeTheString")
-        Dim xname As String = TheName.Replace("%", "%25").Replace("&", "%26")
-        encodeTheString = xname.Replace("+", "%2B")
+        Dim encodedname As String = TheName.Replace("%", "%25").Replace("&", "%26")
+        encodeTheString = encodedname.Replace("+", "%2B")
         Log.WriteToLogExtra("Stop encodeTheString")
     End Function
 
@@ -891,10 +891,10 @@ Public Class ThisAddIn
     End Sub
 
     Public Sub TogglePanel()
-        Dim newExplorer As Outlook.Explorer
-        newExplorer = Application.ActiveExplorer
+        Dim activeExplorer As Outlook.Explorer
+        activeExplorer = Application.ActiveExplorer
         Try
-            If (newExplorer.CurrentFolder.DefaultMessageClass = "IPM.Note") Then
+            If (activeExplorer.CurrentFolder.DefaultMessageClass = "IPM.Note") Then
                 If taskpane.Visible Then
                     taskpane.Visible = False
                     My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\OpenIMS\Settings", "OpenIMSPanelVisible", "no", Microsoft.Win32.RegistryValueKind.String)

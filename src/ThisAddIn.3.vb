@@ -218,14 +218,14 @@ ContextButtonAttachmentAllowed As Boolean = False
         Dim emailaddress As String = ""
         Dim entryid As String = ""
         Try
-            Dim objOutlook = Application.ActiveExplorer().Selection(1)
-            Dim objOutlookMsg As Redemption.SafeMailItem
-            objOutlookMsg = CreateObject("Redemption.SafeMailItem")
-            objOutlookMsg.Item = objOutlook
-            subject = objOutlook.Subject
-            displayname = objOutlookMsg.Sender.Name
-            emailaddress = objOutlookMsg.Sender.Address
-            entryid = objOutlook.EntryID
+            Dim aItem = Application.ActiveExplorer().Selection(1)
+            Dim SelectedMail As Redemption.SafeMailItem
+            SelectedMail = CreateObject("Redemption.SafeMailItem")
+            SelectedMail.Item = aItem
+            subject = aItem.Subject
+            displayname = SelectedMail.Sender.Name
+            emailaddress = SelectedMail.Sender.Address
+            entryid = aItem.EntryID
         Catch ex As Exception
 
 
@@ -358,25 +358,25 @@ ContextButtonAttachmentAllowed As Boolean = False
         If ConnectionCheck() = False Then
             Exit Sub
         End If
-        Dim ix2dms As String = ""
-        Dim ia2dms As String = ""
-        Dim ioverwriteExistingdocument As String = ""
-        Dim imtdmsin As String = ""
-        Dim iaa As String = ""
+        Dim TagMailToDMS As String = ""
+        Dim TagAttachmentToDMS As String = ""
+        Dim TagOverwriteExistingDocument As String = ""
+        Dim TagMailToDMSIn As String = ""
+        Dim TagAddAttachments As String = ""
         Try
             ' in inspector have not yet been made
-            ix2dms = inspButtonMailToDMS.Tag
-            ia2dms = inspButtonAttachmentToDMS.Tag
-            ioverwriteExistingdocument = inspButtonOverwriteExistingDocument.Tag
-            imtdmsin = inspButtonMailToDMSIn.Tag
-            iaa = inspButtonAddAttachments.Tag
+            TagMailToDMS = inspButtonMailToDMS.Tag
+            TagAttachmentToDMS = inspButtonAttachmentToDMS.Tag
+            TagOverwriteExistingDocument = inspButtonOverwriteExistingDocument.Tag
+            TagMailToDMSIn = inspButtonMailToDMSIn.Tag
+            TagAddAttachments = inspButtonAddAttachments.Tag
         Catch ex As Exception
             Log.WriteToLog("Inspectorbuttons not defined yet")
         End Try
 
         Log.WriteToLog("Button with tag " + ctrl.Tag + " was clicked in ThisAddIn.ButtonClick")
 
-        If ctrl.Tag = buttonMailToDMS.Tag Or ctrl.Tag = ix2dms Then
+        If ctrl.Tag = buttonMailToDMS.Tag Or ctrl.Tag = TagMailToDMS Then
             Try
                 Dim ttdms As toDMS = New toDMS
                 toolkit.startThread(ttdms.getThread(Application.ActiveExplorer().Selection, 2, toolkit))
@@ -384,7 +384,7 @@ ContextButtonAttachmentAllowed As Boolean = False
 
             End Try
 
-        ElseIf ctrl.Tag = buttonAttachmentToDMS.Tag Or ctrl.Tag = ia2dms Then
+        ElseIf ctrl.Tag = buttonAttachmentToDMS.Tag Or ctrl.Tag = TagAttachmentToDMS Then
             Try
                 Dim atdms As toDMS = New toDMS
                 toolkit.startThread(atdms.getThread(Application.ActiveExplorer().Selection, 1, toolkit))
@@ -392,32 +392,32 @@ ContextButtonAttachmentAllowed As Boolean = False
 
             End Try
 
-        ElseIf ctrl.Tag = buttonOverwriteExistingdocument.Tag Or ctrl.Tag = ioverwriteExistingdocument Then
+        ElseIf ctrl.Tag = buttonOverwriteExistingdocument.Tag Or ctrl.Tag = TagOverwriteExistingDocument Then
             Try
                 Dim attachchooser As AttachmentSelect = New AttachmentSelect(toolkit)
                 attachchooser.setEmails(Application.ActiveExplorer().Selection)
                 attachchooser.ShowDialog()
                 If Not attachchooser.resultattachment Is Nothing Then
-                    Dim int2loc As IntelligentLocation = New IntelligentLocation(toolkit, CType(attachchooser.resultattachment, Outlook.Attachment), Me)
-                    int2loc.ShowDialog()
-                    If Not int2loc.retfile = Nothing Then
+                    Dim IntelligentLocationWindow As IntelligentLocation = New IntelligentLocation(toolkit, CType(attachchooser.resultattachment, Outlook.Attachment), Me)
+                    IntelligentLocationWindow.ShowDialog()
+                    If Not IntelligentLocationWindow.retfile = Nothing Then
                         Dim attoth As toDMS = New toDMS
-                        toolkit.startThread(attoth.getThread(CType(attachchooser.resultattachment, Outlook.Attachment), "", int2loc.retfile, toolkit))
+                        toolkit.startThread(attoth.getThread(CType(attachchooser.resultattachment, Outlook.Attachment), "", IntelligentLocationWindow.retfile, toolkit))
 
-                    ElseIf Not int2loc.retfolder = Nothing Then
+                    ElseIf Not IntelligentLocationWindow.retfolder = Nothing Then
                         Dim attoth As toDMS = New toDMS
-                        toolkit.startThread(attoth.getThread(CType(attachchooser.resultattachment, Outlook.Attachment), int2loc.retfolder, "", toolkit))
+                        toolkit.startThread(attoth.getThread(CType(attachchooser.resultattachment, Outlook.Attachment), IntelligentLocationWindow.retfolder, "", toolkit))
                     End If
                 ElseIf Not attachchooser.resultemail Is Nothing Then
-                    Dim int2loc As IntelligentLocation = New IntelligentLocation(toolkit, CType(attachchooser.resultemail, Outlook.MailItem), Me)
-                    int2loc.ShowDialog()
-                    If Not int2loc.retfile = Nothing Then
+                    Dim IntelligentLocationWindow As IntelligentLocation = New IntelligentLocation(toolkit, CType(attachchooser.resultemail, Outlook.MailItem), Me)
+                    IntelligentLocationWindow.ShowDialog()
+                    If Not IntelligentLocationWindow.retfile = Nothing Then
                         Dim mailtoth As toDMS = New toDMS
-                        toolkit.startThread(mailtoth.getThread(CType(attachchooser.resultemail, Outlook.MailItem), "", int2loc.retfile, toolkit))
+                        toolkit.startThread(mailtoth.getThread(CType(attachchooser.resultemail, Outlook.MailItem), "", IntelligentLocationWindow.retfile, toolkit))
 
-                    ElseIf Not int2loc.retfolder = Nothing Then
+                    ElseIf Not IntelligentLocationWindow.retfolder = Nothing Then
                         Dim mailtoth As toDMS = New toDMS
-                        toolkit.startThread(mailtoth.getThread(CType(attachchooser.resultemail, Outlook.MailItem), int2loc.retfolder, "", toolkit))
+                        toolkit.startThread(mailtoth.getThread(CType(attachchooser.resultemail, Outlook.MailItem), IntelligentLocationWindow.retfolder, "", toolkit))
                     End If
 
 
@@ -425,7 +425,7 @@ ContextButtonAttachmentAllowed As Boolean = False
             Catch ex As Exception
                 MsgBox(ex.Message + ex.StackTrace)
             End Try
-        ElseIf ctrl.Tag = buttonMailToDMSIn.Tag Or ctrl.Tag = imtdmsin Then
+        ElseIf ctrl.Tag = buttonMailToDMSIn.Tag Or ctrl.Tag = TagMailToDMSIn Then
 
             Dim dest As DestinationFolder = toolkit.getDestFolder()
 
@@ -444,12 +444,12 @@ ContextButtonAttachmentAllowed As Boolean = False
                 dest.Close()
             End Try
 
-        ElseIf ctrl.Tag = iaa Then
+        ElseIf ctrl.Tag = TagAddAttachments Then
             Try
 
-                Dim aaa As AddAttachments = toolkit.getAddAttach()
+                Dim AddAttachmentsWindow As AddAttachments = toolkit.getAddAttach()
                 Try
-                    aaa.Show()
+                    AddAttachmentsWindow.Show()
                 Catch ex As Exception
                     Log.WriteToLog("Exception showing AddAttchments")
                 End Try
@@ -614,23 +614,23 @@ ContextButtonAttachmentAllowed As Boolean = False
     End Sub
 
     Private IgnoreCommandbarsChanges As Boolean
-    Private bar_changes_disabled As Boolean
-    Private ignorecommandbarschangesTemp As Boolean
+    Private CommandbarProtection As Boolean
+    Private PreviousIgnoreCommandbarsChanges As Boolean
     Private Sub ChangingBar(ByVal bar As Office.CommandBar, ByVal Restore As Boolean)
         Log.WriteToLogExtra("Start ChangingBar bool=" + Restore.ToString())
         If Restore Then
             ' restore initial states
-            IgnoreCommandbarsChanges = ignorecommandbarschangesTemp
-            If bar_changes_disabled Then
+            IgnoreCommandbarsChanges = PreviousIgnoreCommandbarsChanges
+            If CommandbarProtection Then
                 ' Do not allow customization
                 bar.Protection = (bar.Protection Or Microsoft.Office.Core.MsoBarProtection.msoBarNoCustomize)
             End If
         Else
-            ignorecommandbarschangesTemp = IgnoreCommandbarsChanges
+            PreviousIgnoreCommandbarsChanges = IgnoreCommandbarsChanges
             IgnoreCommandbarsChanges = True
-            bar_changes_disabled =
+            CommandbarProtection =
                 ((bar.Protection And Microsoft.Office.Core.MsoBarProtection.msoBarNoCustomize) <> 0)
-            If bar_changes_disabled Then
+            If CommandbarProtection Then
                 ' Allow customization
                 bar.Protection = (bar.Protection And (Not (Microsoft.Office.Core.MsoBarProtection.msoBarNoCustomize)))
             End If
@@ -667,8 +667,8 @@ ContextButtonAttachmentAllowed As Boolean = False
     Private Sub explorer_SelectionChange() Handles explorer.SelectionChange
 
         Log.WriteToLogExtra("Start explorer_SelectionChange")
-        Dim s As Outlook.Explorer
-        s = Application.ActiveExplorer
+        Dim activeExplorer As Outlook.Explorer
+        activeExplorer = Application.ActiveExplorer
         If Not toolkit.strLastMinuteItemCheck.Equals("yes") Then
             updatebuttonstatus()
         End If
@@ -740,10 +740,10 @@ ContextButtonAttachmentAllowed As Boolean = False
                         Exit Sub
 
                     dest.addin = Me
-                    Dim smb As MsgBoxResult
+                    Dim answer As MsgBoxResult
 
-                    smb = MsgBox(toolkit.ML("Deze e-mail in het DMS plaatsen?", "Put this e-mail in the DMS?"), MsgBoxStyle.YesNo, toolkit.ML("OpenIMS Outlook registratie", "OpenIMS Outlook registration"))
-                    If (smb = MsgBoxResult.Yes) Then
+                    answer = MsgBox(toolkit.ML("Deze e-mail in het DMS plaatsen?", "Put this e-mail in the DMS?"), MsgBoxStyle.YesNo, toolkit.ML("OpenIMS Outlook registratie", "OpenIMS Outlook registration"))
+                    If (answer = MsgBoxResult.Yes) Then
 
                         Try
                             Try
@@ -932,46 +932,46 @@ ContextButtonAttachmentAllowed As Boolean = False
 
     Public Function checkFolderRights(ByVal folder As String) As String
         Log.WriteToLogExtra("Start checkFolderRights folder=" + folder)
-        Dim smetafields As String = ""
+        Dim r As String = ""
         Try
-            smetafields = toolkit.postData("command=outlook_checkrights_folder&folder=" + folder, "")
+            r = toolkit.postData("command=outlook_checkrights_folder&folder=" + folder, "")
 
         Catch ex As Exception
             Log.WriteToLog("Exception during toolkit.postData in ThisAddin.checkFolderRights (command=outlook_checkrights_folder)")
         End Try
 
-        If smetafields = "" Then
-            smetafields = "allow"
+        If r = "" Then
+            r = "allow"
         End If
         Log.WriteToLogExtra("Stop checkFolderRights")
-        Return smetafields
+        Return r
     End Function
 
     Public Function encodeTheString(ByVal TheName As String) As String
         Log.WriteToLogExtra("Start encodeTheString")
-        Dim nTheName As String
-        nTheName = TheName.Replace("%", "%25").Replace("&", "%26")
-        encodeTheString = nTheName.Replace("+", "%2B")
+        Dim encodedname As String
+        encodedname = TheName.Replace("%", "%25").Replace("&", "%26")
+        encodeTheString = encodedname.Replace("+", "%2B")
         Log.WriteToLogExtra("Stop encodeTheString")
     End Function
 
     Public Function addDmsFolder(ByVal folder As String, shorttitle As String, longtitle As String) As String
         Log.WriteToLogExtra("Start addDmsFolder folder=" + folder)
-        Dim smetafields As String = ""
+        Dim r As String = ""
         shorttitle = encodeTheString(shorttitle)
         longtitle = encodeTheString(longtitle)
         Try
-            smetafields = toolkit.postData("command=outlook_addfolder&folder=" + folder + "&shorttitle=" + shorttitle + "&longtitle=" + longtitle, "")
+            r = toolkit.postData("command=outlook_addfolder&folder=" + folder + "&shorttitle=" + shorttitle + "&longtitle=" + longtitle, "")
 
         Catch ex As Exception
             Log.WriteToLog("Exception during toolkit.postData in ThisAddin.addDmsFolder (command=outlook_addfolder)")
         End Try
 
-        If smetafields = "" Then
-            smetafields = "failed"
+        If r = "" Then
+            r = "failed"
         End If
         Log.WriteToLogExtra("Stop addDmsFolder")
-        addDmsFolder = smetafields
+        addDmsFolder = r
     End Function
 
     Private Sub cleanUpRecycleBin()

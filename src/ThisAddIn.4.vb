@@ -114,15 +114,15 @@ Public Class ThisAddIn
                     ' The body is recorded before the thread starts, so a repeat open of the same
                     ' instruction counts as a duplicate even if the thread later fails.
                     processedLinks.Add(str)
-                    Dim instr As New Instructions
+                    Dim inst As New Instructions
                     Log.WriteToLog("colInspectors_NewInspector OpenIMSInstructionFile found: " + str.Trim)
                     Try
                         ' Subject and body are overwritten only after the original body has been
                         ' copied into str; reversing this would hand the placeholder text to
-                        ' instr.init.
+                        ' inst.init.
                         item.Subject = toolkit.ML("Bericht niet sluiten", "Do not close this message")
                         item.Body = toolkit.ML("OpenIMS is bezig met het toevoegen van de geselecteerde bijlagen.", "OpenIMS is adding the selected attachments")
-                        toolkit.startThread(instr.init(str, toolkit, item))
+                        toolkit.startThread(inst.init(str, toolkit, item))
                         Log.WriteToLog("colInspectors_NewInspector thread added")
                     Catch ex As Exception
                         Log.WriteToLog("Exception #03 " + ex.Message + vbNewLine + ex.StackTrace)
@@ -136,11 +136,11 @@ Public Class ThisAddIn
 
                 ' ReleaseComObject returns the remaining count, and the release is repeated at
                 ' most three times, stopping once that count reaches zero.
-                Dim ex As Integer = System.Runtime.InteropServices.Marshal.ReleaseComObject(item)
-                If ex > 0 Then
-                    ex = System.Runtime.InteropServices.Marshal.ReleaseComObject(item)
-                    If ex > 0 Then
-                        ex = System.Runtime.InteropServices.Marshal.ReleaseComObject(item)
+                Dim refCount As Integer = System.Runtime.InteropServices.Marshal.ReleaseComObject(item)
+                If refCount > 0 Then
+                    refCount = System.Runtime.InteropServices.Marshal.ReleaseComObject(item)
+                    If refCount > 0 Then
+                        refCount = System.Runtime.InteropServices.Marshal.ReleaseComObject(item)
                     End If
                 End If
                 GC.WaitForPendingFinalizers()
@@ -230,28 +230,28 @@ Public Class ThisAddIn
     ''' the same name share a single load.
     ''' </summary>
     Public Sub getActiveItemAndLoadContact()
-        Dim trackingname As String = ""
+        Dim subject As String = ""
         Dim sendername As String = ""
         Dim senderaddress As String = ""
         Try
-            Dim inbox = Me.Application.ActiveExplorer()
-            Dim currentItem = inbox.Selection.Item(1)
-            Dim tempitem As SafeMailItem
+            Dim activeExplorer = Me.Application.ActiveExplorer()
+            Dim currentItem = activeExplorer.Selection.Item(1)
+            Dim SelectedMail As SafeMailItem
             ' The sender is read through a Redemption SafeMailItem wrapped around the selected
             ' item, not from the Outlook item directly.
-            tempitem = CreateObject("Redemption.SafeMailItem")
-            tempitem.Item = currentItem
-            trackingname = currentItem.Subject
+            SelectedMail = CreateObject("Redemption.SafeMailItem")
+            SelectedMail.Item = currentItem
+            subject = currentItem.Subject
 
-            sendername = tempitem.Sender.Name
-            senderaddress = tempitem.Sender.Address
+            sendername = SelectedMail.Sender.Name
+            senderaddress = SelectedMail.Sender.Address
 
 
         Catch ex1 As Exception
 
         End Try
         If Not sendername = lastcontact Then
-            controlOpenIMSAdvanced.loadContact(trackingname, sendername, senderaddress)
+            controlOpenIMSAdvanced.loadContact(subject, sendername, senderaddress)
             lastcontact = sendername
         End If
     End Sub
@@ -274,7 +274,7 @@ Public Class ThisAddIn
                 Dim item As New Object()
                 Dim str As String
                 Dim msgclass As String = ""
-                Dim instr As Instructions
+                Dim inst As Instructions
                 Try
                     item = Application.ActiveInspector.CurrentItem
                     msgclass = item.MessageClass
@@ -298,12 +298,12 @@ Public Class ThisAddIn
                         Else
                             processedLinks.Add(str)
 
-                            instr = New Instructions
+                            inst = New Instructions
                             Log.WriteToLog("Application_Startup OpenIMSInstructionFile found: " + str.Trim)
                             Try
                                 item.Subject = toolkit.ML("Bericht niet sluiten", "Do not close this message")
                                 item.Body = toolkit.ML("OpenIMS is bezig met het toevoegen van de geselecteerde bijlagen.", "OpenIMS is adding the selected attachments")
-                                toolkit.startThread(instr.init(str, toolkit, item))
+                                toolkit.startThread(inst.init(str, toolkit, item))
                                 mail.Close(Outlook.OlInspectorClose.olDiscard)
                                 Log.WriteToLog("Application_Startup OpenIMSInstructionFile thread added")
                             Catch exc As Exception
@@ -469,24 +469,24 @@ Public Class ThisAddIn
             End Try
         ElseIf ctrl.Tag = buttonMailToDMSIn.Tag Or ctrl.Tag = inspButtonMailToDMSIn_tag Then
 
-            Dim Inspector As DestinationFolder = toolkit.getDestFolder
+            Dim destfolderform As DestinationFolder = toolkit.getDestFolder
 
-            Inspector.addin = Me
+            destfolderform.addin = Me
 
 
             Try
                 Try
-                    Inspector.updaterecentfolders2()
+                    destfolderform.updaterecentfolders2()
                 Catch exc As Exception
                     ' The error is shown and then rethrown so that the outer Catch closes the form
                     ' instead of leaving it half-initialised.
                     MsgBox(exc.Message)
                     Throw exc
                 End Try
-                Inspector.Show()
-                Inspector.setSelection(Application.ActiveExplorer.Selection)
+                destfolderform.Show()
+                destfolderform.setSelection(Application.ActiveExplorer.Selection)
             Catch exc As Exception
-                Inspector.Close()
+                destfolderform.Close()
             End Try
         ElseIf ctrl.Tag = inspButtonAddAttachments_tag Then
             Try
@@ -792,29 +792,29 @@ Public Class ThisAddIn
             If Not connected Then
                 Exit Sub
             End If
-            Dim sd As DestinationFolder = toolkit.getDestFolder
+            Dim destfolderform As DestinationFolder = toolkit.getDestFolder
             If ConnectionCheck() = False Then
                 Exit Sub
             End If
             If Item.MessageClass <> "IPM.Note" Then Exit Sub
 
-            sd.addin = Me
+            destfolderform.addin = Me
 
             Dim answer = MsgBox(toolkit.ML("Deze e-mail in het DMS plaatsen?", "Put this e-mail in the DMS?"), MsgBoxStyle.YesNo, toolkit.ML("OpenIMS Outlook registratie", "OpenIMS Outlook registration"))
             If answer = MsgBoxResult.Yes Then
                 Try
 
                     Try
-                        sd.updaterecentfolders2()
+                        destfolderform.updaterecentfolders2()
                     Catch exc As Exception
                         MsgBox(exc.Message)
                         Throw exc
                     End Try
-                    sd.setEmail(Item)
+                    destfolderform.setEmail(Item)
                     ' Show does not block, so the form opens while the send continues.
-                    sd.Show()
+                    destfolderform.Show()
                 Catch exc As Exception
-                    sd.Close()
+                    destfolderform.Close()
                 End Try
 
             End If
@@ -964,8 +964,8 @@ Public Class ThisAddIn
     ''' example, "R&amp;D + Co" becomes "R%26D %2B Co".
     ''' </summary>
     Public Function encodeTheString(TheName As String) As String
-        Dim temp As String = TheName.Replace("%", "%25").Replace("&", "%26")
-        Return temp.Replace("+", "%2B")
+        Dim encodedname As String = TheName.Replace("%", "%25").Replace("&", "%26")
+        Return encodedname.Replace("+", "%2B")
     End Function
 
     Public Function addDmsFolder(folder As String, shorttitle As String, longtitle As String) As String
