@@ -201,8 +201,6 @@ Public Class UserControlOpenIMSAdvanced
 
       Dim key As String = toolkit.strKey
       Dim server As String = toolkit.strServer
-      Dim exec As String = toolkit.strOpenIMSExec
-      Dim strResponse As String = ""
 
       Dim client As New Net.WebClient
       Dim strResult As String = ""
@@ -320,24 +318,22 @@ Public Class UserControlOpenIMSAdvanced
       Dim thenode As TreeNode = thisnode
       Dim key As String = toolkit.strKey
       Dim server As String = toolkit.strServer
-      Dim exec As String = toolkit.strOpenIMSExec
-      Dim strResponse As String = ""
 
       Dim client As New Net.WebClient
       Dim strResult As String
       Dim rootFolder As String = ""
       Dim command_to_use As String
 
-      Dim treenode__ As TreeNode = thisnode
+      Dim topnode As TreeNode = thisnode
 
       ' With subtrees allowed, the server gets the id of the top-most ancestor of the given node,
       ' or the case itself on a first load. Otherwise rootfolder is sent empty.
       If (addin.outlookallowsubtrees = True) Then
-        If (Not treenode__ Is Nothing) Then
-          While treenode__.Parent IsNot Nothing
-            treenode__ = treenode__.Parent
+        If (Not topnode Is Nothing) Then
+          While topnode.Parent IsNot Nothing
+            topnode = topnode.Parent
           End While
-          rootFolder = treenode__.Name
+          rootFolder = topnode.Name
         Else
           rootFolder = thecase
         End If
@@ -514,11 +510,7 @@ Public Class UserControlOpenIMSAdvanced
     Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Start TreeDragDrop")
     e.Effect = DragDropEffects.Copy
 
-    Dim mailerObj As Object = e.Data.GetData("RenPrivateMessages")
-    Dim formats() As String = e.Data.GetFormats()
-
     Dim dragdropItemName As New StringBuilder("")
-    Dim attachFileName As New StringBuilder("")
     Dim msgType As Integer = 1
 
     With e.Data
@@ -568,11 +560,8 @@ Public Class UserControlOpenIMSAdvanced
         If Not tree.Equals(Nothing) Then
           Dim x As Integer = e.X - pos.X
           Dim y As Integer = e.Y - pos.Y - 8
-          Dim ys As New Point(x, y)
-          Dim node As TreeNode = tree.GetNodeAt(ys)
+          Dim node As TreeNode = tree.GetNodeAt(New Point(x, y))
           If node IsNot Nothing Then
-
-            Dim _items As Outlook.Selection = addin.Application.ActiveExplorer().Selection
 
             Try
               Dim item As String = ""
@@ -609,7 +598,6 @@ Public Class UserControlOpenIMSAdvanced
   Private Sub TreeDragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
     Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Start TreeDragEnter")
     e.Effect = DragDropEffects.Copy
-    Dim mailerObj As Object = e.Data.GetData("RenPrivateMessages")
     Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Stop TreeDragEnter")
   End Sub
 
@@ -617,7 +605,6 @@ Public Class UserControlOpenIMSAdvanced
     Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Start TreeDragOver")
     e.Effect = DragDropEffects.Copy
     Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Step 1")
-    Dim mailerObj As Object = e.Data.GetData("RenPrivateMessages")
     'sender is the treeview being dragged over 
     'we want to know the TreeNode the mouse is hovering over
 
@@ -633,9 +620,8 @@ Public Class UserControlOpenIMSAdvanced
       Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Step 6")
       Dim x As Integer = e.X - pos.X
       Dim y As Integer = e.Y - pos.Y - 8
-      Dim ys As New Point(x, y)
       Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Step 7")
-      Dim node As TreeNode = senderTree.GetNodeAt(ys)
+      Dim node As TreeNode = senderTree.GetNodeAt(New Point(x, y))
       Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Step 8")
       If node IsNot Nothing Then
         Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Step 9")
@@ -819,7 +805,7 @@ Public Class UserControlOpenIMSAdvanced
       destf.Show()
 
       destf.setSelection(addin.Application.ActiveExplorer().Selection)
-    Catch exxx As System.Exception
+    Catch ex As System.Exception
       destf.Close()
     End Try
     Log.WriteToLogExtra("UserControlOpenIMSAdvanced: Stop SingleRegistration_Click")
