@@ -46,25 +46,25 @@ Public Class AttachmentSelect
         Me.selection = selection
         ' One counter numbers emails and attachments together, e.g. an email with two attachments
         ' gets 0, 1, 2 and the next email 3.
-        Dim ite As Integer = 0
+        Dim tagIndex As Integer = 0
         ' Any failure ends the listing silently, keeping the nodes already added.
         Try
             For Each item As Object In selection
-                Dim t As MailItem = TryCast(item, MailItem)
-                If t IsNot Nothing AndAlso t.MessageClass = "IPM.Note" Then
-                    Dim tr = lstEmailAttachments.Nodes.Add(t.Subject)
-                    tr.Tag = ite
-                    tr.ImageIndex = 0
-                    tr.SelectedImageIndex = 0
-                    allobjects.Add(ite, t)
-                    ite = ite + 1
-                    For Each b As Attachment In t.Attachments
-                        Dim z = tr.Nodes.Add(b.DisplayName)
-                        z.Tag = ite
-                        z.ImageIndex = 1
-                        z.SelectedImageIndex = 1
-                        allobjects.Add(ite, b)
-                        ite = ite + 1
+                Dim mail As MailItem = TryCast(item, MailItem)
+                If mail IsNot Nothing AndAlso mail.MessageClass = "IPM.Note" Then
+                    Dim mailNode = lstEmailAttachments.Nodes.Add(mail.Subject)
+                    mailNode.Tag = tagIndex
+                    mailNode.ImageIndex = 0
+                    mailNode.SelectedImageIndex = 0
+                    allobjects.Add(tagIndex, mail)
+                    tagIndex = tagIndex + 1
+                    For Each att As Attachment In mail.Attachments
+                        Dim attNode = mailNode.Nodes.Add(att.DisplayName)
+                        attNode.Tag = tagIndex
+                        attNode.ImageIndex = 1
+                        attNode.SelectedImageIndex = 1
+                        allobjects.Add(tagIndex, att)
+                        tagIndex = tagIndex + 1
                     Next
 
                 End If
