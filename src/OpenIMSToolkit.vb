@@ -67,18 +67,18 @@ Public Class OpenIMSToolkit
 #End Region
 
 #Region "Server"
-    Private Function DoPost(ByVal params As String, ByVal x As String) As String
+    Private Function DoPost(ByVal params As String, ByVal extraParams As String) As String
         Dim client As New WebClient
         client.Headers.Add("content-type", "application/x-www-form-urlencoded")
-        Return client.UploadString(addin.protocoltouse & strServer & "/nkit/gate.php", "client=OpenIMSOutlookTransferClient&" & params & "&sessionkey=" & strKey & x)
+        Return client.UploadString(addin.protocoltouse & strServer & "/nkit/gate.php", "client=OpenIMSOutlookTransferClient&" & params & "&sessionkey=" & strKey & extraParams)
     End Function
 
     ''' <summary>
     ''' One post; a failed request gives "".
     ''' </summary>
-    Public Function postDataSingleTry(ByVal params As String, ByVal x As String) As String
+    Public Function postDataSingleTry(ByVal params As String, ByVal extraParams As String) As String
         Try
-            Return DoPost(params, x)
+            Return DoPost(params, extraParams)
         Catch ex As WebException
             Log.WriteToLog("OpenIMSToolkit.postDataSingleTry failed: " & ex.Message)
             Return ""
@@ -89,17 +89,17 @@ Public Class OpenIMSToolkit
     ''' Like toDMS.processServerSide: a WebException is retried after 1, 10, 20 and 30 seconds; when
     ''' the last try fails too, an exception with a localized message is thrown.
     ''' </summary>
-    Public Function postData(ByVal params As String, ByVal x As String) As String
+    Public Function postData(ByVal params As String, ByVal extraParams As String) As String
         For Each pause As Integer In New Integer() {1000, 10000, 20000, 30000}
             Try
-                Return DoPost(params, x)
+                Return DoPost(params, extraParams)
             Catch ex As WebException
                 Log.WriteToLog("OpenIMSToolkit.postData failed, retry after " & pause / 1000 & " seconds: " & ex.Message)
                 Thread.Sleep(pause)
             End Try
         Next
         Try
-            Return DoPost(params, x)
+            Return DoPost(params, extraParams)
         Catch ex As WebException
             Throw New Exception(ML("Fout tijdens het versturen van de data", "Error while sending data"))
         End Try
