@@ -1,5 +1,5 @@
 ' Rules of the dialogs the jobs rest on, the folder rights replies, instruction mails and the pane's loading of
-' cases (issue 8, part 2).
+' cases.
 Imports System.IO
 Imports Microsoft.VisualStudio.Tools.Applications.Runtime
 Imports Outlook = Microsoft.Office.Interop.Outlook

@@ -1,4 +1,4 @@
-' Rules of toDMS (issue 8, part 2): what each mode stages and the filters on it, the manifests, and how the server's
+' Rules of toDMS: what each mode stages and the filters on it, the manifests, and how the server's
 ' reply to outlook_process_clipboard is handled. The staged files are read where toDMS left them (RulesSession.Staged).
 Imports System.IO
 Imports Outlook = Microsoft.Office.Interop.Outlook
