@@ -46,13 +46,13 @@ Public Class OpenIMSOutlookTransferClient
         If (msg <> "") And NotifyIcon.Visible Then
             threads = toolkit.getAantalThreads()
             If threads > 0 Then
-                Dim tx As String
+                Dim jobs As String
                 If threads = 1 Then
-                    tx = toolkit.ML("1 opdracht", "1 job")
+                    jobs = toolkit.ML("1 opdracht", "1 job")
                 Else
-                    tx = toolkit.ML(threads & " opdrachten", threads & " jobs")
+                    jobs = toolkit.ML(threads & " opdrachten", threads & " jobs")
                 End If
-                msg = msg & vbNewLine & toolkit.ML("Nog " & tx & " in de wachtrij.", tx & " in the queue.")
+                msg = msg & vbNewLine & toolkit.ML("Nog " & jobs & " in de wachtrij.", jobs & " in the queue.")
 
             End If
             NotifyIcon.ShowBalloonTip(200, title, msg, type)
