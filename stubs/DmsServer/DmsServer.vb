@@ -169,10 +169,10 @@ Module DmsServer
             xml = FolderXml(c, Function(f) f Is c, "root")
         ElseIf command = "outlook_get_partialcasetree" Then
             Dim path As New List(Of Folder)({root})
-            Dim f2 = c
-            While f2 IsNot Nothing
-                path.Add(f2)
-                f2 = FindFolder(f2.Parent)
+            Dim ancestor = c
+            While ancestor IsNot Nothing
+                path.Add(ancestor)
+                ancestor = FindFolder(ancestor.Parent)
             End While
             xml = FolderXml(root, Function(f) path.Contains(f), "more")
         Else
